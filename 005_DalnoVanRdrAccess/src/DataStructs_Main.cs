@@ -1,0 +1,1124 @@
+using System;
+using System.Runtime.InteropServices;
+using System.Text;
+
+namespace DalnoVan.RdrAccess
+{
+    /// <summary>
+    /// Wraps a native buffer of packed BCD digits; pBCD is read as 5 bytes, so it must point to at
+    /// least that many before GetID is called.
+    /// </summary>
+    public class ELDENIA_ID
+    {
+        public const int ELDENIA_LEN_ID = 5;
+        public unsafe byte* pBCD;
+
+        /// <summary>
+        /// With sbSurpressLeadingZeros, only the leading '0' characters are dropped: "0001020"
+        /// becomes "1020", and an all-zero ID becomes an empty string.
+        /// </summary>
+        public unsafe string GetID([MarshalAs(UnmanagedType.U1)] bool sbSurpressLeadingZeros)
+        {
+            int i;
+            char[] chars;
+            string id = CEldeniaReader.BCDtoString(this.pBCD, 5);
+            if (sbSurpressLeadingZeros)
+            {
+                chars = id.ToCharArray();
+                char ch;
+                bool digitSeen;
+                StringBuilder builder = new StringBuilder();
+                digitSeen = false;
+                i = 0;
+                if (0 < (int)chars.Length)
+                {
+                    do
+                    {
+                        ch = chars[i];
+                        // 0x30 is the character '0'; once any other character is seen, later zeros
+                        // are kept.
+                        if (ch != 0x30 || digitSeen)
+                        {
+                            builder.Append(Convert.ToChar(ch));
+                            digitSeen = true;
+                        }
+                        i = i + 1;
+                    }
+                    while (i < (int)chars.Length);
+                }
+                id = builder.ToString();
+            }
+            return id;
+        }
+
+        public string GetID()
+        {
+            return this.GetID(false);
+        }
+
+        /// <summary>
+        /// Frees the native buffer but leaves pBCD set, so a second Dispose call deletes the same
+        /// buffer again.
+        /// </summary>
+        public unsafe void Dispose()
+        {
+            byte* buffer = this.pBCD;
+            if (buffer != null)
+            {
+                Module1.delete(buffer);
+            }
+            GC.SuppressFinalize(this);
+        }
+
+        /// <summary>
+        /// Only stops finalization; it frees no native memory.
+        /// </summary>
+        public void Release()
+        {
+            GC.SuppressFinalize(this);
+        }
+    }
+
+    public class ELDENIA_BCD_4
+    {
+        public unsafe byte* pBCD;
+
+        public unsafe void Dispose()
+        {
+            byte* buffer = this.pBCD;
+            if (buffer != null)
+            {
+                Module1.delete(buffer);
+            }
+            GC.SuppressFinalize(this);
+        }
+
+        /// <summary>
+        /// Reads 4 packed BCD bytes from pBCD.
+        /// </summary>
+        public unsafe string Get()
+        {
+            return CEldeniaReader.BCDtoString(this.pBCD, 4);
+        }
+
+        public void Release()
+        {
+            GC.SuppressFinalize(this);
+        }
+    }
+
+    /// <summary>
+    /// Holds the native template bytes plus an optional managed array used as a bounded list of
+    /// averaging templates.
+    /// </summary>
+    public class ELDENIA_TEMPLATE
+    {
+        public const int ELDENIA_LEN_TEMPLATE = 9;
+        public unsafe byte* str;
+        public ELDENIA_TEMPLATE[] ppAvgTmplArray;
+        public int nAvgTmplArrayLen;
+        public int nAvgTmplSet;
+
+        /// <summary>
+        /// Resets capacity but not nAvgTmplSet, so entries counted from an earlier array still
+        /// count against the new one.
+        /// </summary>
+        public void InitAvgTmplArray(int nArrayLen)
+        {
+            this.nAvgTmplArrayLen = nArrayLen;
+            this.ppAvgTmplArray = new ELDENIA_TEMPLATE[nArrayLen];
+        }
+
+        /// <summary>
+        /// Zeroes only the capacity; the array and nAvgTmplSet stay as they are, so later appends
+        /// return 0.
+        /// </summary>
+        public void DeleteAvgTmplArray()
+        {
+            this.nAvgTmplArrayLen = 0;
+        }
+
+        /// <summary>
+        /// Returns the new count, or 0 when there is no array or it is full; 0 never means a
+        /// successful first append.
+        /// </summary>
+        public int AppendToAvgTmplArray(ELDENIA_TEMPLATE pTmpl)
+        {
+            int count;
+            int index;
+            ELDENIA_TEMPLATE[] templates = this.ppAvgTmplArray;
+            if (templates != null)
+            {
+                index = this.nAvgTmplSet;
+                if (index < this.nAvgTmplArrayLen)
+                {
+                    templates[index] = pTmpl;
+                    count = this.nAvgTmplSet + 1;
+                    this.nAvgTmplSet = count;
+                    return count;
+                }
+            }
+            return 0;
+        }
+
+        /// <summary>
+        /// Shifts later entries down one slot to keep the list packed, clears the freed last slot
+        /// and returns the new count. An out-of-range index returns 0, as does removing the only
+        /// entry.
+        /// </summary>
+        public int RemoveFromAvgTmplArray(int nIndex)
+        {
+            if (this.ppAvgTmplArray != null)
+            {
+                int i;
+                int next;
+                ELDENIA_TEMPLATE[] templates;
+                int count = this.nAvgTmplSet;
+                if (nIndex >= 0 && nIndex < count)
+                {
+                    i = nIndex;
+                    if (nIndex < count - 1)
+                    {
+                        do
+                        {
+                            templates = this.ppAvgTmplArray;
+                            next = i + 1;
+                            templates[i] = templates[next];
+                            i = next;
+                        }
+                        while (i < this.nAvgTmplSet - 1);
+                    }
+                    this.ppAvgTmplArray[this.nAvgTmplSet - 1] = null;
+                    next = this.nAvgTmplSet - 1;
+                    this.nAvgTmplSet = next;
+                    return next;
+                }
+            }
+            return 0;
+        }
+
+        public unsafe void Dispose()
+        {
+            byte* buffer = this.str;
+            if (buffer != null)
+            {
+                Module1.delete(buffer);
+            }
+            // Drops the managed array only when a capacity is set; the templates held in it are
+            // not disposed here.
+            if (this.nAvgTmplArrayLen != 0)
+            {
+                this.ppAvgTmplArray = null;
+            }
+            GC.SuppressFinalize(this);
+        }
+
+        public void Release()
+        {
+            GC.SuppressFinalize(this);
+        }
+    }
+
+    public class ELDENIA_MESSAGE_TEXT
+    {
+        public const int ELDENIA_LEN_MESSAGE = 32;
+        public unsafe byte* str;
+
+        public unsafe void Dispose()
+        {
+            byte* buffer = this.str;
+            if (buffer != null)
+            {
+                Module1.delete(buffer);
+            }
+            GC.SuppressFinalize(this);
+        }
+
+        public void Release()
+        {
+            GC.SuppressFinalize(this);
+        }
+    }
+
+    public class ELDENIA_FK_PASSWORD
+    {
+        /// <summary>
+        /// One byte more than ELDENIA_FK_MAX_PASSWORD_LEN (10), which fits a terminator after the
+        /// longest password.
+        /// </summary>
+        public const int ELDENIA_FK_LEN_PASSWORD = 11;
+        public unsafe byte* pwd;
+        public const int ELDENIA_FK_MAX_PASSWORDS = 5;
+        public static int ELDENIA_FK_MAX_PASSWORD_LEN = 10;
+
+        public unsafe void Dispose()
+        {
+            byte* buffer = this.pwd;
+            if (buffer != null)
+            {
+                Module1.delete(buffer);
+            }
+            GC.SuppressFinalize(this);
+        }
+
+        public void Release()
+        {
+            GC.SuppressFinalize(this);
+        }
+    }
+
+    public class ELDENIA_PASSWORD
+    {
+        public const int ELDENIA_LEN_PASSWORD = 12;
+        public unsafe byte* pwd;
+
+        public unsafe void Dispose()
+        {
+            byte* buffer = this.pwd;
+            if (buffer != null)
+            {
+                Module1.delete(buffer);
+            }
+            GC.SuppressFinalize(this);
+        }
+
+        public void Release()
+        {
+            GC.SuppressFinalize(this);
+        }
+    }
+
+    public class ELDENIA_FK_READY_STRING
+    {
+        /// <summary>
+        /// One byte more than ELDENIA_FK_MAX_READY_STR_LEN (20), which fits a terminator after the
+        /// longest ready string.
+        /// </summary>
+        public const int ELDENIA_FK_LEN_READY_STR = 21;
+        public unsafe byte* str;
+        public static int ELDENIA_FK_MAX_READY_STR_LEN = 20;
+
+        public unsafe void Dispose()
+        {
+            byte* buffer = this.str;
+            if (buffer != null)
+            {
+                Module1.delete(buffer);
+            }
+            GC.SuppressFinalize(this);
+        }
+
+        public void Release()
+        {
+            GC.SuppressFinalize(this);
+        }
+    }
+
+    public class ELDENIA_READY_STRING
+    {
+        public const int ELDENIA_LEN_READY_STR = 14;
+        public unsafe byte* str;
+
+        public unsafe void Dispose()
+        {
+            byte* buffer = this.str;
+            if (buffer != null)
+            {
+                Module1.delete(buffer);
+            }
+            GC.SuppressFinalize(this);
+        }
+
+        public void Release()
+        {
+            GC.SuppressFinalize(this);
+        }
+    }
+
+    public class ELDENIA_NAME
+    {
+        public const int ELDENIA_LEN_USER_NAME = 16;
+        public unsafe byte* str;
+
+        public unsafe void Dispose()
+        {
+            byte* buffer = this.str;
+            if (buffer != null)
+            {
+                Module1.delete(buffer);
+            }
+            GC.SuppressFinalize(this);
+        }
+
+        public void Release()
+        {
+            GC.SuppressFinalize(this);
+        }
+    }
+
+    public class ELDENIA_RI_RESERVED
+    {
+        public const int ELDENIA_LEN_RI_RESERVED = 50;
+        public unsafe byte* str;
+
+        /// <summary>
+        /// Allocates exactly ELDENIA_LEN_RI_RESERVED bytes; the buffer is not cleared here.
+        /// </summary>
+        public unsafe ELDENIA_RI_RESERVED()
+        {
+            this.str = (byte*)((void*)Module1.@new(50));
+        }
+
+        public unsafe void Dispose()
+        {
+            byte* buffer = this.str;
+            if (buffer != null)
+            {
+                Module1.delete(buffer);
+            }
+            GC.SuppressFinalize(this);
+        }
+
+        public void Release()
+        {
+            GC.SuppressFinalize(this);
+        }
+    }
+
+    public class ELDENIA_DATA_BANK
+    {
+        public const int ELDENIA_LEN_DATA_BANK = 4096;
+        public unsafe byte* str;
+
+        /// <summary>
+        /// Allocates ELDENIA_LEN_DATA_BANK bytes; the buffer is not cleared here.
+        /// </summary>
+        public unsafe ELDENIA_DATA_BANK()
+        {
+            this.str = (byte*)((void*)Module1.@new(4096));
+        }
+
+        public unsafe void Dispose()
+        {
+            byte* buffer = this.str;
+            if (buffer != null)
+            {
+                Module1.delete(buffer);
+            }
+            GC.SuppressFinalize(this);
+        }
+
+        public void Release()
+        {
+            GC.SuppressFinalize(this);
+        }
+    }
+
+    public class ELDENIA_FKEY_DATA
+    {
+        public const int ELDENIA_LEN_FKEY_DATA = 4096;
+        public unsafe byte* str;
+
+        public unsafe ELDENIA_FKEY_DATA()
+        {
+            this.str = (byte*)((void*)Module1.@new(4096));
+        }
+
+        public unsafe void Dispose()
+        {
+            byte* buffer = this.str;
+            if (buffer != null)
+            {
+                Module1.delete(buffer);
+            }
+            GC.SuppressFinalize(this);
+        }
+
+        public void Release()
+        {
+            GC.SuppressFinalize(this);
+        }
+    }
+
+    public class ELDENIA_PROM_DATE
+    {
+        public const int ELDENIA_LEN_PROM_DATE = 20;
+        public unsafe byte* str;
+
+        public unsafe ELDENIA_PROM_DATE()
+        {
+            this.str = (byte*)((void*)Module1.@new(20));
+        }
+
+        public unsafe void Dispose()
+        {
+            byte* buffer = this.str;
+            if (buffer != null)
+            {
+                Module1.delete(buffer);
+            }
+            GC.SuppressFinalize(this);
+        }
+
+        public void Release()
+        {
+            GC.SuppressFinalize(this);
+        }
+    }
+
+    public class ELDENIA_PROM_NAME
+    {
+        public const int ELDENIA_LEN_PROM_NAME = 17;
+        public unsafe byte* str;
+
+        public unsafe ELDENIA_PROM_NAME()
+        {
+            this.str = (byte*)((void*)Module1.@new(17));
+        }
+
+        public unsafe void Dispose()
+        {
+            byte* buffer = this.str;
+            if (buffer != null)
+            {
+                Module1.delete(buffer);
+            }
+            GC.SuppressFinalize(this);
+        }
+
+        public void Release()
+        {
+            GC.SuppressFinalize(this);
+        }
+    }
+
+    public class ELDENIA_CONFIG_TEXT
+    {
+        public const int ELDENIA_LEN_CONFIG_TEXT = 14;
+        public unsafe byte* str;
+
+        public unsafe ELDENIA_CONFIG_TEXT()
+        {
+            this.str = (byte*)((void*)Module1.@new(14));
+        }
+
+        public unsafe void Dispose()
+        {
+            byte* buffer = this.str;
+            if (buffer != null)
+            {
+                Module1.delete(buffer);
+            }
+            GC.SuppressFinalize(this);
+        }
+
+        public void Release()
+        {
+            GC.SuppressFinalize(this);
+        }
+    }
+
+    public class ELDENIA_PACKED_TIME_INTERVAL
+    {
+        public a.j be;
+        public byte dow;
+    }
+
+    /// <summary>
+    /// Start and end are stored as minute counts, e.g. 8:30 is 510.
+    /// </summary>
+    public class ELDENIA_EXT_TIME_INTERVAL_IN_MINUTE
+    {
+        public ushort beg;
+        public ushort end;
+        public byte dow;
+    }
+
+    public class ELDENIA_EXT_TIME_INTERVAL
+    {
+        public byte hour_beg;
+        public byte minute_beg;
+        public byte hour_end;
+        public byte minute_end;
+        public byte dow;
+    }
+
+    public class ELDENIA_UDF
+    {
+        public const int ELDENIA_LEN_USER_DATA = 24;
+        public unsafe byte* pData;
+
+        public unsafe void Dispose()
+        {
+            byte* buffer = this.pData;
+            if (buffer != null)
+            {
+                Module1.delete(buffer);
+            }
+            GC.SuppressFinalize(this);
+        }
+
+        public void Release()
+        {
+            GC.SuppressFinalize(this);
+        }
+    }
+
+    /// <summary>
+    /// The constructor fills all ELDENIA_LEN_NUM_XTI intervals, so pTI never holds null slots
+    /// after it runs.
+    /// </summary>
+    public class ELDENIA_EXT_USER_DATA
+    {
+        public const int ELDENIA_LEN_EXT_UD = 61;
+        public const int ELDENIA_LEN_NUM_XTI = 3;
+        public const int ELDENIA_LEN_XUD_RESERVED = 2;
+        public ELDENIA_EXT_TIME_INTERVAL[] pTI;
+        public ushort fkmask;
+        public ELDENIA_NAME pName;
+        public ELDENIA_UDF pUDF;
+        public byte amnesty;
+        public uint standoffEnd;
+
+        public ELDENIA_EXT_USER_DATA()
+        {
+            this.pTI = new ELDENIA_EXT_TIME_INTERVAL[3];
+            int i = 0;
+            do
+            {
+                this.pTI[i] = new ELDENIA_EXT_TIME_INTERVAL();
+                i = i + 1;
+            }
+            while (i < 3);
+            this.pName = new ELDENIA_NAME();
+            this.pUDF = new ELDENIA_UDF();
+        }
+    }
+
+    public class ELDENIA_USER_RECORD
+    {
+        public const int ELDENIA_LEN_USER_REC = 16;
+        public ELDENIA_ID pID;
+        public ELDENIA_TEMPLATE pTemplateVector;
+        public ELDENIA_AUTHORITY_LEVEL authorityLevel;
+        public ushort rejectThreshold;
+        public byte timeZone;
+
+        public ELDENIA_USER_RECORD()
+        {
+            this.pTemplateVector = new ELDENIA_TEMPLATE();
+            this.pID = new ELDENIA_ID();
+            this.authorityLevel = ELDENIA_AUTHORITY_LEVEL.ELDENIA_AUTHORITY_NONE;
+            this.rejectThreshold = 0;
+            this.timeZone = 0;
+        }
+
+        /// <summary>
+        /// pID and pTemplateVector are copied by their own Clone methods; the scalar fields are
+        /// copied by value.
+        /// </summary>
+        public ELDENIA_USER_RECORD Clone()
+        {
+            ELDENIA_USER_RECORD copy = new ELDENIA_USER_RECORD();
+            copy.pID = this.pID.Clone();
+            copy.pTemplateVector = this.pTemplateVector.Clone();
+            copy.authorityLevel = this.authorityLevel;
+            copy.rejectThreshold = this.rejectThreshold;
+            copy.timeZone = this.timeZone;
+            return copy;
+        }
+    }
+
+    /// <summary>
+    /// The base constructor runs first, so pID and pTemplateVector exist before pXUD is created.
+    /// </summary>
+    public class ELDENIA_EXT_USER_RECORD: ELDENIA_USER_RECORD
+    {
+        public static int ELDENIA_LEN_EXT_USER_REC = 77;
+        public ELDENIA_EXT_USER_DATA pXUD;
+
+        public ELDENIA_EXT_USER_RECORD()
+        {
+            this.pXUD = new ELDENIA_EXT_USER_DATA();
+        }
+    }
+
+
+    public class ELDENIA_USER_MESSAGE
+    {
+        public static int ELDENIA_LEN_UM = 37;
+        public ELDENIA_ID pID;
+        public ELDENIA_MESSAGE_TEXT pMsg;
+
+        public ELDENIA_USER_MESSAGE()
+        {
+            this.pID = new ELDENIA_ID();
+            this.pMsg = new ELDENIA_MESSAGE_TEXT();
+        }
+    }
+
+    public class ELDENIA_TIME_DATE
+    {
+        public byte second;
+        public byte minute;
+        public byte hour;
+        public byte day;
+        public byte month;
+        public byte year;
+
+        /// <summary>
+        /// Compares all six fields and stops at the first one that differs.
+        /// </summary>
+        [return: MarshalAs(UnmanagedType.U1)]
+        public bool IsEquivalentTo(ELDENIA_TIME_DATE pTD)
+        {
+            bool b = ((this.second == pTD.second) ? 1 : 0) != 0;
+            if (b)
+            {
+                b = ((this.minute == pTD.minute) ? 1 : 0) != 0;
+                if (b)
+                {
+                    b = ((this.hour == pTD.hour) ? 1 : 0) != 0;
+                    if (b)
+                    {
+                        b = ((this.day == pTD.day) ? 1 : 0) != 0;
+                        if (b)
+                        {
+                            b = ((this.month == pTD.month) ? 1 : 0) != 0;
+                            if (b)
+                            {
+                                b = ((this.year == pTD.year) ? 1 : 0) != 0;
+                            }
+                        }
+
+                    }
+                }
+
+            }
+            return b;
+        }
+
+        public ELDENIA_TIME_DATE()
+        {
+            this.second = 0;
+            this.minute = 0;
+            this.hour = 0;
+            this.day = 0;
+            this.month = 0;
+            this.year = 0;
+        }
+    }
+
+    public class USER_SPECIFIC
+    {
+        public byte halfsecs;
+        public ELDENIA_ID pID;
+
+        public USER_SPECIFIC()
+        {
+            this.pID = new ELDENIA_ID();
+        }
+    }
+
+    /// <summary>
+    /// pUserSpecificUnion is always created, even while userSpecific is 0.
+    /// </summary>
+    public class ELDENIA_DISPLAY_MESSAGE
+    {
+        public int userSpecific;
+        public USER_SPECIFIC pUserSpecificUnion;
+        public ELDENIA_MESSAGE_TEXT pMsg;
+
+        public ELDENIA_DISPLAY_MESSAGE()
+        {
+            this.userSpecific = 0;
+            this.pUserSpecificUnion = new USER_SPECIFIC();
+            this.pMsg = new ELDENIA_MESSAGE_TEXT();
+        }
+    }
+
+    public class ELDENIA_BELL_SCHEDULE_ELEMENT
+    {
+        public byte min;
+        public byte hour;
+        public byte dur;
+        public byte dowMask;
+
+        public ELDENIA_BELL_SCHEDULE_ELEMENT()
+        {
+            this.min = 0;
+            this.hour = 0;
+            this.dur = 0;
+            this.dowMask = 0;
+        }
+    }
+
+    public class ELDENIA_TIME_ZONE_INTERVAL
+    {
+        public byte start;
+        public byte stop;
+        public byte dowMask;
+
+        public ELDENIA_TIME_ZONE_INTERVAL Clone()
+        {
+            ELDENIA_TIME_ZONE_INTERVAL copy = new ELDENIA_TIME_ZONE_INTERVAL();
+            copy.start = this.start;
+            copy.stop = this.stop;
+            copy.dowMask = this.dowMask;
+            return copy;
+        }
+    }
+
+    public class ELDENIA_HOLIDAY_ELEMENT
+    {
+        public const int ELDENIA_NUM_DAYS = 31;
+        public int[] day;
+
+        public ELDENIA_HOLIDAY_ELEMENT()
+        {
+            this.day = new int[31];
+        }
+
+        /// <summary>
+        /// Copies all 31 day flags into a new element, so changing the copy leaves the source
+        /// unchanged.
+        /// </summary>
+        public ELDENIA_HOLIDAY_ELEMENT Clone()
+        {
+            int i;
+            ELDENIA_HOLIDAY_ELEMENT copy = new ELDENIA_HOLIDAY_ELEMENT();
+            i = 0;
+            int[] days = copy.day;
+            do
+            {
+                days[i] = this.day[i];
+                i = i + 1;
+            }
+            while (i < 31);
+            return copy;
+        }
+    }
+
+    /// <summary>
+    /// Day-of-week values are single bits, so a mask can combine them: Monday through Friday is
+    /// 2+4+8+16+32 = 62, and adding 128 also covers holidays.
+    /// </summary>
+    public class ELDENIA_TIME_ZONE_ELEMENT
+    {
+        public const int ELDENIA_NUM_TIME_ZONE_INTERVALS = 4;
+        public const int ELDENIA_SUNDAY = 1;
+        public const int ELDENIA_MONDAY = 2;
+        public const int ELDENIA_TUESDAY = 4;
+        public const int ELDENIA_WEDNESDAY = 8;
+        public const int ELDENIA_THURSDAY = 16;
+        public const int ELDENIA_FRIDAY = 32;
+        public const int ELDENIA_SATURDAY = 64;
+        public const int ELDENIA_HOLIDAY = 128;
+        public ELDENIA_TIME_ZONE_INTERVAL[] ptzInterval;
+
+        public ELDENIA_TIME_ZONE_ELEMENT()
+        {
+            this.ptzInterval = new ELDENIA_TIME_ZONE_INTERVAL[4];
+            int i = 0;
+            do
+            {
+                this.ptzInterval[i] = new ELDENIA_TIME_ZONE_INTERVAL();
+                i = i + 1;
+            }
+            while (i < 4);
+        }
+
+        /// <summary>
+        /// sInterval is 1-based; the unsigned compare accepts only 1 to 4 in one test, because 0 or
+        /// a negative value wraps to a large number. Out-of-range input is ignored without an
+        /// error.
+        /// </summary>
+        public void SetInterval(int sInterval, byte sStart, byte sStop, byte sDOWMask)
+        {
+            if (unchecked((uint)(sInterval - 1)) <= unchecked((uint)3))
+            {
+                int num = sInterval - 1;
+                this.ptzInterval[num].start = sStart;
+                this.ptzInterval[num].stop = sStop;
+                this.ptzInterval[num].dowMask = sDOWMask;
+            }
+        }
+
+        /// <summary>
+        /// Returns null for an index outside 1 to 4 or when there is no interval array.
+        /// </summary>
+        public ELDENIA_TIME_ZONE_INTERVAL GetInterval(int sInterval)
+        {
+            ELDENIA_TIME_ZONE_INTERVAL[] intervals;
+            ELDENIA_TIME_ZONE_INTERVAL interval = null;
+            intervals = this.ptzInterval;
+            if (intervals != null && unchecked((uint)(sInterval - 1)) <= unchecked((uint)3))
+            {
+                interval = intervals[sInterval - 1];
+            }
+            return interval;
+        }
+
+        /// <summary>
+        /// Builds fresh interval objects, so the copy shares no intervals with the source.
+        /// </summary>
+        public ELDENIA_TIME_ZONE_ELEMENT Clone()
+        {
+            int i;
+            ELDENIA_TIME_ZONE_INTERVAL interval;
+            ELDENIA_TIME_ZONE_INTERVAL source;
+            ELDENIA_TIME_ZONE_ELEMENT copy = new ELDENIA_TIME_ZONE_ELEMENT();
+            i = 0;
+            ELDENIA_TIME_ZONE_INTERVAL[] intervals = copy.ptzInterval;
+            do
+            {
+                source = this.ptzInterval[i];
+                interval = new ELDENIA_TIME_ZONE_INTERVAL();
+                interval.start = source.start;
+                interval.stop = source.stop;
+                interval.dowMask = source.dowMask;
+                intervals[i] = interval;
+                i = i + 1;
+            }
+            while (i < 4);
+            return copy;
+        }
+    }
+
+    /// <summary>
+    /// Holds 12 months of 31 holiday flags and 60 time zones; the public methods take 1-based
+    /// month, day and zone numbers.
+    /// </summary>
+    public class ELDENIA_TIME_ZONE_TABLE
+    {
+        public const int ELDENIA_NUM_MONTHS = 12;
+        public const int ELDENIA_NUM_TIME_ZONE_TABLE_ITEMS = 60;
+        public ELDENIA_HOLIDAY_ELEMENT[] holiday;
+        public ELDENIA_TIME_ZONE_ELEMENT[] timeZone;
+
+        /// <summary>
+        /// Month 1 to 12 and day 1 to 31; anything else is ignored. Day 31 is accepted for every
+        /// month.
+        /// </summary>
+        public void SetHoliday(int sMonth, int sDay)
+        {
+            if (unchecked((uint)(sMonth - 1)) <= unchecked((uint)11) && unchecked((uint)(sDay - 1)) <= unchecked((uint)30))
+            {
+                this.holiday[sMonth - 1].day[sDay - 1] = 1;
+            }
+        }
+
+        public void ClearHoliday(int sMonth, int sDay)
+        {
+            if (unchecked((uint)(sMonth - 1)) <= unchecked((uint)11) && unchecked((uint)(sDay - 1)) <= unchecked((uint)30))
+            {
+                this.holiday[sMonth - 1].day[sDay - 1] = 0;
+            }
+        }
+
+        /// <summary>
+        /// Unlike the other accessors, the accepted range is 1 to 59 and the value is used
+        /// unchanged as the array index, so 1 returns timeZone[1] and timeZone[0] is unreachable
+        /// here.
+        /// </summary>
+        public ELDENIA_TIME_ZONE_ELEMENT GetTimezoneElement(int sElement)
+        {
+            ELDENIA_TIME_ZONE_ELEMENT[] elements;
+            ELDENIA_TIME_ZONE_ELEMENT element = null;
+            elements = this.timeZone;
+            if (elements != null && unchecked((uint)(sElement - 1)) <= unchecked((uint)58))
+            {
+                element = elements[sElement];
+            }
+            return element;
+        }
+
+        /// <summary>
+        /// sTimeZone is 1-based from 1 to 60; an invalid sInterval is then dropped silently by
+        /// SetInterval.
+        /// </summary>
+        public void SetTimeZoneInterval(int sTimeZone, int sInterval, byte sStart, byte sStop, byte sDOWMask)
+        {
+            if (unchecked((uint)(sTimeZone - 1)) <= unchecked((uint)59))
+            {
+                this.timeZone[sTimeZone - 1].SetInterval(sInterval, sStart, sStop, sDOWMask);
+            }
+        }
+
+        public ELDENIA_TIME_ZONE_TABLE()
+        {
+            this.holiday = new ELDENIA_HOLIDAY_ELEMENT[12];
+            int i;
+            int j = 0;
+            do
+            {
+                this.holiday[j] = new ELDENIA_HOLIDAY_ELEMENT();
+                j = j + 1;
+            }
+            while (j < 12);
+            this.timeZone = new ELDENIA_TIME_ZONE_ELEMENT[60];
+            i = 0;
+            do
+            {
+                this.timeZone[i] = new ELDENIA_TIME_ZONE_ELEMENT();
+                i = i + 1;
+            }
+            while (i < 60);
+        }
+
+        /// <summary>
+        /// Every holiday and time zone element is cloned, so the copy is independent of the source.
+        /// </summary>
+        public ELDENIA_TIME_ZONE_TABLE Clone()
+        {
+            int i;
+            int j;
+            ELDENIA_TIME_ZONE_TABLE copy = new ELDENIA_TIME_ZONE_TABLE();
+            j = 0;
+            ELDENIA_TIME_ZONE_ELEMENT[] elements;
+            ELDENIA_HOLIDAY_ELEMENT[] holidays = copy.holiday;
+            do
+            {
+                holidays[j] = this.holiday[j].Clone();
+                j = j + 1;
+            }
+            while (j < 12);
+            i = 0;
+            elements = copy.timeZone;
+            do
+            {
+                elements[i] = this.timeZone[i].Clone();
+                i = i + 1;
+            }
+            while (i < 60);
+            return copy;
+        }
+    }
+
+    public class ELDENIA_BELL_SCHEDULE_TABLE
+    {
+        public const int ELDENIA_NUM_BELL_SCHEDULE_ITEMS = 100;
+        public ELDENIA_BELL_SCHEDULE_ELEMENT[] bell;
+
+        public ELDENIA_BELL_SCHEDULE_TABLE()
+        {
+            this.bell = new ELDENIA_BELL_SCHEDULE_ELEMENT[100];
+            int i = 0;
+            do
+            {
+                this.bell[i] = new ELDENIA_BELL_SCHEDULE_ELEMENT();
+                i = i + 1;
+            }
+            while (i < 100);
+        }
+    }
+
+    public class ELDENIA_STATUS
+    {
+        public byte sysStat0;
+        public byte sysStat1;
+        public byte monStat;
+        public int h_read;
+        public int led1;
+        public int led2;
+        public int led3;
+        public int led4;
+        public int any_key;
+        public int aux_out1;
+        public int aux_out2;
+        public int res_sys;
+        public int verify_rdy;
+        public int rslts_rdy;
+        public int failed_cmd;
+        public int dlog_rdy;
+        public int id_nim;
+        public int cmd_bsy;
+        public int kp_id;
+        public int tmpr_st;
+        public int aux_in2;
+        public int aux_st;
+        public int aux_in1;
+        public int door_st;
+        public int rex_st;
+        public int lock_st;
+        public int auxo_st;
+    }
+
+    public class ELDENIA_READER_INFO
+    {
+        public ELDENIA_MODEL model;
+        public ELDENIA_MEMORY_OPTIONS memory;
+        public ELDENIA_PROM_DATE pPromDate;
+        public ELDENIA_PROM_NAME pPromName;
+        public uint sn;
+        public byte snp;
+        public ushort userCap;
+        public ushort dlogCap;
+        public ushort usersEnrolled;
+        public ushort dlogsPresent;
+        public ELDENIA_CONFIG_TEXT pConfig;
+        public ELDENIA_ADAPTOR_TYPE adaptorType;
+        public byte altProm;
+        public byte UCapExtByte;
+        public byte UNumExtByte;
+        public unsafe byte* raw;
+
+        /// <summary>
+        /// raw gets a 102-byte native buffer. The date, name and config wrappers allocate their own
+        /// buffers, and Dispose here frees only raw.
+        /// </summary>
+        public unsafe ELDENIA_READER_INFO()
+        {
+            this.raw = (byte*)((void*)Module1.@new(102));
+            this.pPromDate = new ELDENIA_PROM_DATE();
+            this.pPromName = new ELDENIA_PROM_NAME();
+            this.pConfig = new ELDENIA_CONFIG_TEXT();
+        }
+
+        public unsafe void Dispose()
+        {
+            byte* buffer = this.raw;
+            if (buffer != null)
+            {
+                Module1.delete(buffer);
+            }
+            GC.SuppressFinalize(this);
+        }
+
+        public void Release()
+        {
+            GC.SuppressFinalize(this);
+        }
+    }
+
+    public class ELDENIA_CALIBRATION_DATA
+    {
+        public ushort exposure;
+        public short row;
+        public short col;
+    }
+
+    public class ELDENIA_RESULTS
+    {
+        public ELDENIA_ID pID;
+        public ushort score;
+
+        public ELDENIA_RESULTS()
+        {
+            this.pID = new ELDENIA_ID();
+            this.score = 0;
+        }
+    }
+
+    public class ELDENIA_LAST_TEMPLATE
+    {
+        public ushort score;
+        public ELDENIA_TEMPLATE pTemplateVector;
+
+        public ELDENIA_LAST_TEMPLATE()
+        {
+            this.pTemplateVector = new ELDENIA_TEMPLATE();
+        }
+    }
+
+}
