@@ -12,6 +12,59 @@ namespace DalnoVan.RdrAccess
     {
         public const int ELDENIA_LEN_ID = 5;
         public unsafe byte* pBCD;
+        private bool mValid;
+
+        public unsafe ELDENIA_ID()
+        {
+            this.pBCD = (byte*)Module1.@new(ELDENIA_LEN_ID);
+        }
+
+        /// <summary>
+        /// Stores up to ten digits as packed BCD, padded with leading zeros; A to F pass while
+        /// CEldeniaGlobals.allowHexID is set, and an all-zero id only while allowZeroID is set.
+        /// Anything else throws and leaves the id invalid.
+        /// </summary>
+        public unsafe void SetID(string sID)
+        {
+            this.mValid = false;
+            if (string.IsNullOrEmpty(sID) || sID.Length > 2 * ELDENIA_LEN_ID)
+            {
+                throw new ArgumentException("Invalid ID: " + sID);
+            }
+            string digits = sID.ToUpperInvariant().PadLeft(2 * ELDENIA_LEN_ID, '0');
+            byte[] bcd = new byte[ELDENIA_LEN_ID];
+            for (int i = 0; i < digits.Length; i++)
+            {
+                int nibble = "0123456789ABCDEF".IndexOf(digits[i]);
+                if (nibble < 0 || (nibble > 9 && CEldeniaGlobals.allowHexID == 0))
+                {
+                    throw new ArgumentException("Invalid ID: " + sID);
+                }
+                bcd[i / 2] |= (byte)(i % 2 == 0 ? nibble << 4 : nibble);
+            }
+            if (CEldeniaGlobals.allowZeroID == 0 && digits.Trim('0').Length == 0)
+            {
+                throw new ArgumentException("Invalid ID: " + sID);
+            }
+            Marshal.Copy(bcd, 0, (IntPtr)this.pBCD, ELDENIA_LEN_ID);
+            this.mValid = true;
+        }
+
+        /// <summary>
+        /// False until SetID has stored an id, and again after it rejected one.
+        /// </summary>
+        public bool IsValid()
+        {
+            return this.mValid;
+        }
+
+        public unsafe ELDENIA_ID Clone()
+        {
+            ELDENIA_ID copy = new ELDENIA_ID();
+            Buffer.MemoryCopy(this.pBCD, copy.pBCD, ELDENIA_LEN_ID, ELDENIA_LEN_ID);
+            copy.mValid = this.mValid;
+            return copy;
+        }
 
         /// <summary>
         /// With sbSurpressLeadingZeros, only the leading '0' characters are dropped: "0001020"
@@ -119,6 +172,32 @@ namespace DalnoVan.RdrAccess
         public int nAvgTmplArrayLen;
         public int nAvgTmplSet;
 
+        public unsafe ELDENIA_TEMPLATE()
+        {
+            this.str = (byte*)Module1.@new(ELDENIA_LEN_TEMPLATE);
+        }
+
+        /// <summary>
+        /// Copies up to nine bytes; the template bytes past the data's end become 0.
+        /// </summary>
+        public unsafe void Set(byte[] data)
+        {
+            for (int i = 0; i < ELDENIA_LEN_TEMPLATE; i++)
+            {
+                this.str[i] = i < data.Length ? data[i] : (byte)0;
+            }
+        }
+
+        /// <summary>
+        /// Copies the template bytes; the averaging list is not copied.
+        /// </summary>
+        public unsafe ELDENIA_TEMPLATE Clone()
+        {
+            ELDENIA_TEMPLATE copy = new ELDENIA_TEMPLATE();
+            Buffer.MemoryCopy(this.str, copy.str, ELDENIA_LEN_TEMPLATE, ELDENIA_LEN_TEMPLATE);
+            return copy;
+        }
+
         /// <summary>
         /// Resets capacity but not nAvgTmplSet, so entries counted from an earlier array still
         /// count against the new one.
@@ -223,6 +302,23 @@ namespace DalnoVan.RdrAccess
     {
         public const int ELDENIA_LEN_MESSAGE = 32;
         public unsafe byte* str;
+
+        public unsafe ELDENIA_MESSAGE_TEXT()
+        {
+            this.str = (byte*)Module1.@new(ELDENIA_LEN_MESSAGE);
+        }
+
+        /// <summary>
+        /// Stores the text as ASCII, cut to 32 characters; the rest of the buffer is cleared.
+        /// </summary>
+        public unsafe void Set(string text)
+        {
+            byte[] ascii = Encoding.ASCII.GetBytes(text);
+            for (int i = 0; i < ELDENIA_LEN_MESSAGE; i++)
+            {
+                this.str[i] = i < ascii.Length ? ascii[i] : (byte)0;
+            }
+        }
 
         public unsafe void Dispose()
         {
@@ -1121,4 +1217,40 @@ namespace DalnoVan.RdrAccess
         }
     }
 
+    /// <summary>
+    /// One event from the reader's log. taCode is text, so callers can append it to a string.
+    /// </summary>
+    public class ELDENIA_DATALOG
+    {
+        public ELDENIA_DATALOG_FORMAT format;
+        public ELDENIA_ID pOperand;
+        public ELDENIA_ID pOperator;
+        public ELDENIA_TIME_DATE pTimestamp;
+        public string taCode;
+
+        public ELDENIA_DATALOG()
+        {
+            this.format = ELDENIA_DATALOG_FORMAT.ELDENIA_DLF_NONE;
+            this.pOperand = new ELDENIA_ID();
+            this.pOperator = new ELDENIA_ID();
+            this.pTimestamp = new ELDENIA_TIME_DATE();
+            this.taCode = "";
+        }
+    }
+
+    public class ELDENIA_SETUP_DATA
+    {
+        public byte accountingMode;
+    }
+
+}
+
+namespace a
+{
+    /// <summary>
+    /// Plain placeholder for a type whose name is obfuscated; it holds nothing.
+    /// </summary>
+    public class j
+    {
+    }
 }
