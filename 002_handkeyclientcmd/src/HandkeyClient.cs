@@ -729,6 +729,7 @@ namespace handkeyclientcmd
                             vGetDataLog = mHandKey.getPreviousDataLog(ref vDataLog);
                         }
                     }
+                    vHasDatalog = false;
                 }
 
                 vIdxMaxStatusPolling++;
