@@ -67,8 +67,8 @@ Partial Public Class Form1
     Private Function ConnectAndRead(ByVal IpAddr As String, ByVal rdrid As Byte, ByVal port As UInt16) As Boolean
         lbl_Status.Text = ""
         lbl_Status.Text = "Connecting..." & vbCrLf
-        myIp.Connect(IpAddr)
         myIp.SetPortA(port)
+        myIp.Connect(IpAddr)
         ConnectAndRead = False
         If myIp.IsConnected() Then
             lbl_Status.Text = "Connected" & vbCrLf
