@@ -8,6 +8,8 @@ using System.Text;
 using System.Threading;
 using Xunit;
 
+[assembly: CollectionBehavior(MaxParallelThreads = 8)]
+
 namespace HandKey.Tests
 {
     /// <summary>
