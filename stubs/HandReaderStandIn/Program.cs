@@ -4,7 +4,8 @@
 // Each request is a line "<address> <command> [fields]" and gets one line back, "OK [fields]" or
 // "ERR <reason>"; requests for another address get no answer. Users, clock, idle mode, setup and
 // the queue of datalogs live in memory. Typing "hand <id>" on its console presents that user's
-// hand: verified, refused when the user's time zone is 61 (never), denied for an unknown id.
+// hand: verified, refused when the user's time zone is 61 (never), denied for an unknown id; in
+// idle mode no hand is read.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -27,6 +28,7 @@ class HandReaderStandIn
     static string sLastDatalog;
     static TimeSpan sClockOffset;
     static string sSetup = "0";
+    static bool sIdle;
     static string sAddress;
 
     static void Main(string[] args)
@@ -102,7 +104,8 @@ class HandReaderStandIn
                 sUsers.Clear();
                 return "OK";
             case "IDLE":
-                Console.WriteLine(f[0] == "1" ? "idle mode" : "in service");
+                sIdle = f[0] == "1";
+                Console.WriteLine(sIdle ? "idle mode" : "in service");
                 return "OK";
             case "DISPLAY":
                 Console.WriteLine("display: " + string.Join(" ", f));
@@ -145,6 +148,10 @@ class HandReaderStandIn
     {
         lock (sLock)
         {
+            if (sIdle)
+            {
+                return "idle mode: no hand is read";
+            }
             id = id.PadLeft(10, '0');
             string user;
             int format = !sUsers.TryGetValue(id, out user) ? Denied : user.Split(' ')[11] == "61" ? Refused : Verified;
