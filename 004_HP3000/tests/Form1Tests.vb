@@ -69,7 +69,7 @@ Public Class Form1Tests
         vInfo.WorkingDirectory = mFolder
         Dim vProgram As Process = Process.Start(vInfo)
         If pCloseMessage Then
-            Dim vKey As Process = Process.Start("xdotool", "search --sync --name ^HP3000$ key --window %@ Return")
+            Dim vKey As Process = Process.Start("xdotool", "search --sync --name ^HP3000$ sleep 0.5 key --window %@ Return")
             Assert.True(vKey.WaitForExit(20000), "No message box")
         End If
         Assert.True(vProgram.WaitForExit(20000), "HP3000 did not close")
