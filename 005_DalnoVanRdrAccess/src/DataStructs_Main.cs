@@ -1013,18 +1013,16 @@ namespace DalnoVan.RdrAccess
         }
 
         /// <summary>
-        /// Unlike the other accessors, the accepted range is 1 to 59 and the value is used
-        /// unchanged as the array index, so 1 returns timeZone[1] and timeZone[0] is unreachable
-        /// here.
+        /// Like SetTimeZoneInterval, sElement is 1-based from 1 to 60; anything else gives null.
         /// </summary>
         public ELDENIA_TIME_ZONE_ELEMENT GetTimezoneElement(int sElement)
         {
             ELDENIA_TIME_ZONE_ELEMENT[] elements;
             ELDENIA_TIME_ZONE_ELEMENT element = null;
             elements = this.timeZone;
-            if (elements != null && unchecked((uint)(sElement - 1)) <= unchecked((uint)58))
+            if (elements != null && unchecked((uint)(sElement - 1)) <= unchecked((uint)59))
             {
-                element = elements[sElement];
+                element = elements[sElement - 1];
             }
             return element;
         }

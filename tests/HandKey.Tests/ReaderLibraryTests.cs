@@ -175,6 +175,17 @@ namespace HandKey.Tests
         }
 
         [Fact]
+        public void TimeZonesAreReadBackByTheNumberTheyWereSetUnder()
+        {
+            ELDENIA_TIME_ZONE_TABLE vTable = new ELDENIA_TIME_ZONE_TABLE();
+            vTable.SetTimeZoneInterval(1, 1, 8, 18, 62);
+            vTable.SetTimeZoneInterval(60, 2, 9, 17, 62);
+
+            Assert.Equal(8, vTable.GetTimezoneElement(1).GetInterval(1).start);
+            Assert.Equal(9, vTable.GetTimezoneElement(60).GetInterval(2).start);
+        }
+
+        [Fact]
         public void FileLoggerOpensANewFileWhenTheDayChanges()
         {
             string vFolder = Directory.CreateTempSubdirectory().FullName;
