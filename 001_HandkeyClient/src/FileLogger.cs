@@ -89,7 +89,8 @@ namespace HandkeyClient
         {
             if (!currentFileIsValid())
             {
-                // The old writer is not closed when it is replaced here.
+                // The old writer is closed before it is replaced here.
+                close();
                 mCurrentFile = newFile();
             }
         }
