@@ -49,16 +49,18 @@ Partial Public Class Form1
 
         ct += Datalog.pTimestamp.month & " " & Datalog.pTimestamp.year
         ct += " " & Datalog.pOperator.GetID & " " & Datalog.pOperand.GetID & " "
-        ct += Datalog.taCode
         If Datalog.format = ELDENIA_DATALOG_FORMAT.ELDENIA_DATALOG_FORMAT_COM2 Then
             ct += Datalog.taCode.ToString
+        Else
+            ct += Datalog.taCode
         End If
-        ' Every call also reads the reader setup, sets the value 2 in accountingMode and writes
-        ' the setup back.
+        ' Reads the reader setup and, only when it was read and lacks the value 2 in
+        ' accountingMode, sets that value and writes the setup back.
         Dim mySettings As New ELDENIA_SETUP_DATA
-        MyRdr.CmdGetSetup(mySettings)
-        mySettings.accountingMode = mySettings.accountingMode Or 2
-        MyRdr.CmdPutSetup(mySettings)
+        If MyRdr.CmdGetSetup(mySettings) = 1 AndAlso (mySettings.accountingMode And 2) = 0 Then
+            mySettings.accountingMode = mySettings.accountingMode Or 2
+            MyRdr.CmdPutSetup(mySettings)
+        End If
 
 
         Return ct
