@@ -27,10 +27,10 @@ namespace HandkeyTool
                         
                         break;
                     case "-hostPort":
-                        // Parse throws on text that is not a number or is above the type's range
-                        // (65535 here, 255 for the reader address). The exception is not caught in
-                        // this method.
-                        pParams.hostPort = UInt16.Parse(args[vI + 1]);
+                        // Text that is not a port from 1 to 65535 leaves 0, which isValid rejects.
+                        // byte.Parse below throws on a reader address above 255.
+                        UInt16 vPort;
+                        pParams.hostPort = UInt16.TryParse(args[vI + 1], out vPort) ? vPort : (UInt16)0;
                         mLogger.log(string.Format("{0}/{1}\n", arg, val), true);
                         
                         break;
@@ -266,6 +266,8 @@ namespace HandkeyTool
                 mLogger.log(string.Format("Succés au get du temps {0}/{1}/{2} {3}:{4}:{5}", 
                     vDate.year + 2000,vDate.month,vDate.day,
                     vDate.hour,vDate.minute,vDate.second), true);
+
+                vInterfaceHandKey.disconnectFromHost();
             }
 
             return vRet;
@@ -289,6 +291,8 @@ namespace HandkeyTool
                 {
                     mLogger.log(string.Format("Echec au set du temps {0}", DateTime.Now.ToString()), true);
                 }
+
+                vInterfaceHandKey.disconnectFromHost();
             }
 
             return vRet;
@@ -451,9 +455,9 @@ namespace HandkeyTool
             }
 
             
-            // int.Parse drops leading zeros, so ID "0000012345" prints as 12345, and an ID that is
+            // long.Parse drops leading zeros, so ID "0000012345" prints as 12345, and an ID that is
             // not purely digits throws here.
-            string userRecord = string.Format("#{0}:{1}:{2}:{3}:{4}#",int.Parse(pUserRecord.pID.GetID()),
+            string userRecord = string.Format("#{0}:{1}:{2}:{3}:{4}#",long.Parse(pUserRecord.pID.GetID()),
                                                                  templateStr,
                                                                  vAuthorityIndex,
                                                                  (pUserRecord.rejectThreshold).ToString(),
@@ -493,9 +497,8 @@ namespace HandkeyTool
                 }
 
 
-                // Each optional field that parses sets the result to true. The result therefore
-                // means at least one of threshold, tz, authority or template was applied, not that
-                // all of them were.
+                // Each optional field that parses sets the result to true; a threshold, tz,
+                // authority or template value that does not parse returns false at once.
                 if (!vArgs[3].StartsWith("-"))
                 {
                     
@@ -506,7 +509,7 @@ namespace HandkeyTool
                     }
                     catch(Exception e)
                     {
-
+                        return false;
                     }
                 }
 
@@ -519,15 +522,19 @@ namespace HandkeyTool
                     }
                     catch (Exception e)
                     {
-
+                        return false;
                     }
                 }
 
-                // Unlike the other fields, this byte.Parse is not guarded. Text that is not a
-                // number from 0 to 255 throws out of this method.
+                // Text that is not a number from 0 to 255 makes the result false.
                 if (!vArgs[2].StartsWith("-"))
                 {
-                    switch (byte.Parse(vArgs[2]))
+                    byte vAuthority;
+                    if (!byte.TryParse(vArgs[2], out vAuthority))
+                    {
+                        return false;
+                    }
+                    switch (vAuthority)
                     {
                         case 0:
                             pUserRecord.authorityLevel = DalnoVan.RdrAccess.ELDENIA_AUTHORITY_LEVEL.ELDENIA_AUTHORITY_NONE;
@@ -560,9 +567,14 @@ namespace HandkeyTool
                 //Interprétation de template
                 string[] vTemplate = vArgs[1].Split(' ');
                 // The template is applied only when it has exactly nine space-separated values,
-                // each from 0 to 255. Any other count leaves the stored template as it was.
+                // each from 0 to 255. Any other count leaves the stored template as it was, and a
+                // value out of that range makes the result false.
                 if (!vArgs[1].StartsWith("-") && vTemplate.Length == 9)
                 {
+                    if (!Array.TrueForAll(vTemplate, v => byte.TryParse(v, out byte b)))
+                    {
+                        return false;
+                    }
                     pUserRecord.pTemplateVector.str[0] = byte.Parse(vTemplate[0]);
                     pUserRecord.pTemplateVector.str[1] = byte.Parse(vTemplate[1]);
                     pUserRecord.pTemplateVector.str[2] = byte.Parse(vTemplate[2]);

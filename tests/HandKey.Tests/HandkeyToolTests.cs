@@ -23,6 +23,9 @@ namespace HandKey.Tests
             Assert.Equal("OK 0000001234 1 2 3 4 5 6 7 8 9 3 50 0", mReader.Ask("GETUSER 0000001234"));
 
             Assert.Contains("#1234:1 2 3 4 5 6 7 8 9:3:50:0#", Tool("-getUser 1234"));
+
+            Tool("-addUser \"4000000000:1 2 3 4 5 6 7 8 9:3:50:0\"");
+            Assert.Contains("#4000000000:1 2 3 4 5 6 7 8 9:3:50:0#", Tool("-getUser 4000000000"));
         }
 
         [Fact]
