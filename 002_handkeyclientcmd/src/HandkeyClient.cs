@@ -21,6 +21,7 @@ namespace handkeyclientcmd
         public static byte sTimeZoneAlways = 0;
 
         private List<TcpClient> mFaClients = new List<TcpClient>();
+        private Dictionary<TcpClient, string> mPendingData = new Dictionary<TcpClient, string>();
         private List<FootPrintRequest> mFootPrintRequests = new List<FootPrintRequest>();
 
         private HandkeyClientParams mParams;
@@ -252,7 +253,13 @@ namespace handkeyclientcmd
                             {
                                 String vReceived = string.Empty;
                                 int vSize = vStream.Read(mData, 0, mData.Length);
-                                vReceived = Encoding.ASCII.GetString(mData, 0, vSize);
+                                mPendingData.TryGetValue(vClient, out vReceived);
+                                vReceived += Encoding.ASCII.GetString(mData, 0, vSize);
+
+                                // Un message se termine par '#': la suite attend le reste de son message.
+                                int vEnd = vReceived.LastIndexOf('#') + 1;
+                                mPendingData[vClient] = vReceived.Substring(vEnd).Trim().Length > 0 ? vReceived.Substring(vEnd) : string.Empty;
+                                vReceived = vReceived.Substring(0, vEnd);
 
                                 Dictionary<string, bool> vAutorisations = new Dictionary<string, bool>();
                                 String[] vReceivedDatas = vReceived.Split('#');
@@ -362,7 +369,7 @@ namespace handkeyclientcmd
                                                 if (bool.TryParse(vDeviceAuth[1], out vAccess))
                                                 {
                                                     mLogger.log(string.Format("Ajout de {0}:{1} a la map des droits", vDeviceAuth[0], vDeviceAuth[1]), true);
-                                                    vAutorisations.Add(vDeviceAuth[0], vAccess);
+                                                    vAutorisations[vDeviceAuth[0]] = vAccess;
                                                 }
                                             }
                                         }
@@ -376,10 +383,17 @@ namespace handkeyclientcmd
 
                         vFaConnected.Add(vClient);
                     }
+                    else
+                    {
+                        vClient.Close();
+                        mPendingData.Remove(vClient);
+                    }
                 }
                 catch(Exception ex)
                 {
                     mLogger.log(string.Format("Exception survenue dans la manageInputs {0}", ex.ToString()), true);
+                    vClient.Close();
+                    mPendingData.Remove(vClient);
                 }
 
             }
@@ -469,10 +483,10 @@ namespace handkeyclientcmd
 
                 Console.WriteLine("RunTime GetBank " + vTimeElapsedTest);
 
+                stopw.Reset();
                 stopw.Start();
 
                 testGetLogs();
-                stopw.Reset();
                 stopw.Stop();
                 ts = stopw.Elapsed;
                 vTimeElapsedTest = String.Format("{0:00}:{1:00}:{2:00}.{3:00}",
@@ -505,6 +519,7 @@ namespace handkeyclientcmd
                 ELDENIA_READER_INFO vInfo = new ELDENIA_READER_INFO();
                 if (mHandKey.getReaderInfo(ref vInfo))
                 {
+                    vOk = 1;
                     mLogger.log(string.Format("Model du reader: {0}, {1}", vInfo.model, vInfo.usersEnrolled), true);
 
                     int vNbBanks = 0;
@@ -560,6 +575,7 @@ namespace handkeyclientcmd
         public bool logBank()
         {
             bool vOk = false;
+            StreamWriter vBankLogFile = null;
             mLogger.log(string.Format("Début du log de la bank"), true);
             try
             {
@@ -571,7 +587,7 @@ namespace handkeyclientcmd
                                Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData),
                                string.Format("HandKeyLogs - {0}.bank", DateTime.Now.ToString("yyyy-MM-dd HH-mm-ss")));
 
-                    StreamWriter vBankLogFile = File.CreateText(vBankPathText);
+                    vBankLogFile = File.CreateText(vBankPathText);
 
                     CEldeniaDataBank vDataBank = new CEldeniaDataBank();
                     ELDENIA_READER_INFO vInfo = new ELDENIA_READER_INFO();
@@ -636,6 +652,7 @@ namespace handkeyclientcmd
             }
             finally
             {
+                vBankLogFile?.Close();
                 if (mHandKey.exitIdleMode())
                 {
                     mLogger.log(string.Format("Sortie du mode idle"), true);
@@ -742,7 +759,7 @@ namespace handkeyclientcmd
 
                 mLogger.log(string.Format("CmdGetStatus {0}", vTimeElapsedTest), true);
                 Thread.Sleep(250);
-                stopw.Reset();
+                stopw.Restart();
             }
 
             return vOk == 1;
@@ -849,10 +866,7 @@ namespace handkeyclientcmd
                             vCurrentRecord.timeZone = vTimeZone;
                             mLogger.log(string.Format("Obtention de l'adhérent {0} avec succés. Positionnement de la timezone {1}.", vId, vTimeZone), true);
 
-                            if (vPassageViaApp)
-                            {
-                                mHandKey.putUserRecord(vCurrentRecord);
-                            }
+                            mHandKey.putUserRecord(vCurrentRecord);
                             backupUserData(vCurrentRecord, pFaClient);
                         }
 
@@ -1075,13 +1089,19 @@ namespace handkeyclientcmd
         private bool transmisAccessDenied(string pId, ELDENIA_TIME_DATE pDateTime)
         {
             bool vOk = false;
-            mLogger.log(string.Format("Transmit access denied #d{0}:{1}#", Int32.Parse(pId), timestampToString(pDateTime)), true);
-            byte[] vData = Encoding.UTF8.GetBytes(string.Format("#d{0}:{1}#", Int32.Parse(pId), timestampToString(pDateTime)));
+            mLogger.log(string.Format("Transmit access denied #d{0}:{1}#", Int64.Parse(pId), timestampToString(pDateTime)), true);
+            byte[] vData = Encoding.UTF8.GetBytes(string.Format("#d{0}:{1}#", Int64.Parse(pId), timestampToString(pDateTime)));
             foreach (TcpClient vClient in mFaClients)
             {
-                
-                vClient.GetStream().Write(vData, 0, vData.Length);
-                vClient.GetStream().Flush();
+                try
+                {
+                    vClient.GetStream().Write(vData, 0, vData.Length);
+                    vClient.GetStream().Flush();
+                }
+                catch(Exception ex)
+                {
+                    mLogger.log(ex.ToString(), true);
+                }
             }
             return vOk;
         }
@@ -1089,13 +1109,19 @@ namespace handkeyclientcmd
         private bool transmisAccessInvalid(string pId, ELDENIA_TIME_DATE pDateTime)
         {
             bool vOk = false;
-            mLogger.log(string.Format("Transmit access denied #i{0}:{1}#", Int32.Parse(pId), timestampToString(pDateTime)), true);
-            byte[] vData = Encoding.UTF8.GetBytes(string.Format("#i{0}:{1}#", Int32.Parse(pId), timestampToString(pDateTime)));
+            mLogger.log(string.Format("Transmit access denied #i{0}:{1}#", Int64.Parse(pId), timestampToString(pDateTime)), true);
+            byte[] vData = Encoding.UTF8.GetBytes(string.Format("#i{0}:{1}#", Int64.Parse(pId), timestampToString(pDateTime)));
             foreach (TcpClient vClient in mFaClients)
             {
-                
-                vClient.GetStream().Write(vData, 0, vData.Length);
-                vClient.GetStream().Flush();
+                try
+                {
+                    vClient.GetStream().Write(vData, 0, vData.Length);
+                    vClient.GetStream().Flush();
+                }
+                catch(Exception ex)
+                {
+                    mLogger.log(ex.ToString(), true);
+                }
             }
             return vOk;
         }
@@ -1103,8 +1129,8 @@ namespace handkeyclientcmd
         private bool transmitAccess(string pId, ELDENIA_TIME_DATE pDateTime)
         {
             bool vOk = false;
-            mLogger.log(string.Format("Transmit access #a{0}:{1}#", Int32.Parse(pId), timestampToString(pDateTime)), true);
-            byte[] vData = Encoding.UTF8.GetBytes(string.Format("#a{0}:{1}#", Int32.Parse(pId), timestampToString(pDateTime)));
+            mLogger.log(string.Format("Transmit access #a{0}:{1}#", Int64.Parse(pId), timestampToString(pDateTime)), true);
+            byte[] vData = Encoding.UTF8.GetBytes(string.Format("#a{0}:{1}#", Int64.Parse(pId), timestampToString(pDateTime)));
             foreach (TcpClient vClient in mFaClients)
             {
                 try
@@ -1219,7 +1245,7 @@ namespace handkeyclientcmd
                     break;
             }
 
-            string vUserData = string.Format("#{0}:{1}:{2}:{3}:{4}#", Int32.Parse(pUserRecord.pID.GetID()),vTemplate, vAuthLevel,pUserRecord.rejectThreshold.ToString(),pUserRecord.timeZone.ToString());
+            string vUserData = string.Format("#{0}:{1}:{2}:{3}:{4}#", Int64.Parse(pUserRecord.pID.GetID()),vTemplate, vAuthLevel,pUserRecord.rejectThreshold.ToString(),pUserRecord.timeZone.ToString());
             return vUserData;
         }
 
@@ -1240,7 +1266,17 @@ namespace handkeyclientcmd
                     foreach (string vFootPrintData in pFootPrintsDataList)
                     {
                         ELDENIA_USER_RECORD vUserRecord = new ELDENIA_USER_RECORD();
-                        if (stringToUserRecord(vFootPrintData, ref vUserRecord))
+                        bool vParsed = false;
+                        try
+                        {
+                            vParsed = stringToUserRecord(vFootPrintData, ref vUserRecord);
+                        }
+                        catch (Exception ex)
+                        {
+                            vOk = false;
+                            mLogger.log(string.Format("ECHEC de la lecture de {0}: {1}", vFootPrintData, ex.Message), true);
+                        }
+                        if (vParsed)
                         {
                             if (mHandKey.putUserRecord(vUserRecord))
                             {

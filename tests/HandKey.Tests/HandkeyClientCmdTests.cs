@@ -1,6 +1,7 @@
 using System;
 using System.IO;
 using System.Text.RegularExpressions;
+using System.Threading;
 using Xunit;
 
 namespace HandKey.Tests
@@ -42,6 +43,9 @@ namespace HandKey.Tests
             mReader.Hand("1234");
             Assert.Matches(new Regex("#a1234:2015030405060[0-9]#"), vFirst.WaitFor("#a1234:"));
             vSecond.WaitFor("#a1234:");
+            mReader.AddUser("4000000000", "1 2 3 4 5 6 7 8 9", 3, 50, 0);
+            mReader.Hand("4000000000");
+            vSecond.WaitFor("#a4000000000:");
             mReader.Hand("77");
             mReader.Hand("4250");
             Assert.DoesNotContain("77", vFirst.WaitFor("#i4250:"));
@@ -55,7 +59,22 @@ namespace HandKey.Tests
         }
 
         [Fact]
-        public void AuthorisationsSetTheTimeZoneAndOnlyASingleOneIsWrittenToTheReader()
+        public void AFrontEndThatIsGoneDoesNotKeepTheHandsFromTheOthers()
+        {
+            FrontEnd vGone = Start("exec");
+            mService.WaitFor("Prise en compte d'une nouvelle connexion");
+            using FrontEnd vFa = new FrontEnd(mFaPort);
+            mService.WaitFor("Prise en compte d'une nouvelle connexion", 2);
+            mService.WaitFor("Connecté au lecteur");
+            vGone.Reset();
+
+            mReader.Hand("4250");
+            mReader.Hand("1234");
+            Assert.Matches(new Regex("^#i4250:[0-9]{14}##a1234:[0-9]{14}#$"), vFa.WaitFor("#a1234:"));
+        }
+
+        [Fact]
+        public void AuthorisationsSetTheTimeZoneInTheReader()
         {
             using FrontEnd vFa = Start("exec");
             mService.WaitFor("Connecté au lecteur");
@@ -67,7 +86,8 @@ namespace HandKey.Tests
             vFa.Send("1234-false#4250-false#AUTHS#");
             Assert.EndsWith("#1234:1 2 3 4 5 6 7 8 9:3:50:61##50%##4250:1 2 3 4 5 6 7 8 9:0:50:61##100%#", vFa.WaitFor("#50%##4250:1 2 3 4 5 6 7 8 9:0:50:61##100%#"));
             mReader.Program.WaitFor("display: MAJ DROITS EN COURS");
-            Assert.Equal("OK 0000001234 1 2 3 4 5 6 7 8 9 3 50 0", mReader.Ask("GETUSER 0000001234"));
+            Assert.Equal("OK 0000001234 1 2 3 4 5 6 7 8 9 3 50 61", mReader.Ask("GETUSER 0000001234"));
+            Assert.Equal("OK 0000004250 1 2 3 4 5 6 7 8 9 0 50 61", mReader.Ask("GETUSER 0000004250"));
         }
 
         [Fact]
@@ -76,7 +96,9 @@ namespace HandKey.Tests
             using FrontEnd vFa = Start("exec");
             mService.WaitFor("Connecté au lecteur");
 
-            vFa.Send("BACKUP\n1234\n999#");
+            vFa.Send("BACKUP\n12");
+            Thread.Sleep(1000);
+            vFa.Send("34\n999#");
             Assert.Equal("#50%##100%##1234:1 2 3 4 5 6 7 8 9:3:50:0##Introuvable:999##100%##FINISHED#", vFa.WaitFor("#FINISHED#"));
 
             vFa.Send("DELETE\n1234#");
@@ -123,6 +145,20 @@ namespace HandKey.Tests
             Assert.Equal("OK 0000002222 9 8 7 6 5 4 3 2 1 5 60 61", mReader.Ask("GETUSER 0000002222"));
             mReader.Program.WaitFor("display: EN SERVICE");
         }
+
+        [Fact]
+        public void ARecordThatDoesNotParseFailsTheRestoreOfTheOthersNot()
+        {
+            using FrontEnd vFa = Start("exec");
+            mService.WaitFor("Connecté au lecteur");
+
+            vFa.Send("RESTORE\n1111:1 2 3 4 5 6 7 8 9:2:40:0\n2222:9 8 x 6 5 4 3 2 1:5:60:61\n3333:1 2 3 4 5 6 7 8 9:2:40:0#");
+
+            Assert.Equal("#33%##66%##100%##100%##FAILED#", vFa.WaitFor("#FAILED#", 40));
+            Assert.Equal("OK 0 2", mReader.Ask("INFO"));
+            Assert.Equal("OK 0000003333 1 2 3 4 5 6 7 8 9 2 40 0", mReader.Ask("GETUSER 0000003333"));
+            mReader.Program.WaitFor("in service");
+        }
     }
 
     public class HandkeyClientTestModeTests : ServiceTest
@@ -149,6 +185,7 @@ namespace HandKey.Tests
         public void StimServesTheSimulatedUsersAndAlternatesItsMessages()
         {
             using FrontEnd vFa = Start("stim");
+            mService.WaitFor("Stim:connectHost");
 
             vFa.Send("2111-true#");
             Assert.Equal("#2111:102 120 120 120 120 8 85 230 10:5:50:0##100%#", vFa.WaitFor("#100%#"));

@@ -205,6 +205,15 @@ namespace HandKey.Tests
             return mReceived.ToString();
         }
 
+        /// <summary>
+        /// Drops the connection at once, as a front end that is gone.
+        /// </summary>
+        public void Reset()
+        {
+            mClient.LingerState = new LingerOption(true, 0);
+            mClient.Close();
+        }
+
         public void Dispose()
         {
             mClient.Close();
