@@ -258,7 +258,7 @@ namespace handkeyclientcmd
 
                                 // Un message se termine par '#': la suite attend le reste de son message.
                                 int vEnd = vReceived.LastIndexOf('#') + 1;
-                                mPendingData[vClient] = vReceived.Substring(vEnd).Trim().Length > 0 ? vReceived.Substring(vEnd) : string.Empty;
+                                mPendingData[vClient] = string.IsNullOrWhiteSpace(vReceived.Substring(vEnd)) ? string.Empty : vReceived.Substring(vEnd);
                                 vReceived = vReceived.Substring(0, vEnd);
 
                                 Dictionary<string, bool> vAutorisations = new Dictionary<string, bool>();

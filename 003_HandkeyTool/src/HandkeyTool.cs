@@ -571,7 +571,7 @@ namespace HandkeyTool
                 // value out of that range makes the result false.
                 if (!vArgs[1].StartsWith("-") && vTemplate.Length == 9)
                 {
-                    if (!Array.TrueForAll(vTemplate, v => byte.TryParse(v, out byte b)))
+                    if (!Array.TrueForAll(vTemplate, v => byte.TryParse(v, out _)))
                     {
                         return false;
                     }

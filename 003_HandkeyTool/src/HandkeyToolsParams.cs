@@ -25,8 +25,8 @@ namespace HandkeyTool
                 vRet = false;
             }
 
-            // hostPort is unsigned, so this only rejects 0, the value analyseArguments leaves for
-            // a -hostPort that is not a port.
+            // hostPort is unsigned, so this only rejects 0, the value when -hostPort was not
+            // given.
             if (this.hostPort <= 0)
             {
                 errors += "Paramétre invalide: hostPort\n";
