@@ -6,8 +6,8 @@ namespace DalnoVan.RdrAccess
 		/// Both counters start at the top of the uint range; verifications is one below
 		/// fkVerifications.
 		/// </summary>
-		public static uint verifications = 4294967294u;
-		public static uint fkVerifications = 4294967295u;
+		public static uint verifications = uint.MaxValue - 1;
+		public static uint fkVerifications = uint.MaxValue;
 		public static int exceptions = 0;
 		public static int allowHexID = 1;
 		public static int allowZeroID = 1;

@@ -16,7 +16,7 @@ namespace DalnoVan.RdrAccess
 
         public unsafe ELDENIA_ID()
         {
-            this.pBCD = (byte*)Module1.@new(ELDENIA_LEN_ID);
+            this.pBCD = (byte*)NativeBuffer.Allocate(ELDENIA_LEN_ID);
         }
 
         /// <summary>
@@ -67,15 +67,15 @@ namespace DalnoVan.RdrAccess
         }
 
         /// <summary>
-        /// With sbSurpressLeadingZeros, only the leading '0' characters are dropped: "0001020"
+        /// With sbSuppressLeadingZeros, only the leading '0' characters are dropped: "0001020"
         /// becomes "1020", and an all-zero ID becomes an empty string.
         /// </summary>
-        public unsafe string GetID([MarshalAs(UnmanagedType.U1)] bool sbSurpressLeadingZeros)
+        public unsafe string GetID([MarshalAs(UnmanagedType.U1)] bool sbSuppressLeadingZeros)
         {
             int i;
             char[] chars;
-            string id = CEldeniaReader.BCDtoString(this.pBCD, 5);
-            if (sbSurpressLeadingZeros)
+            string id = CEldeniaReader.BCDtoString(this.pBCD, ELDENIA_LEN_ID);
+            if (sbSuppressLeadingZeros)
             {
                 chars = id.ToCharArray();
                 char ch;
@@ -83,21 +83,20 @@ namespace DalnoVan.RdrAccess
                 StringBuilder builder = new StringBuilder();
                 digitSeen = false;
                 i = 0;
-                if (0 < (int)chars.Length)
+                if (0 < chars.Length)
                 {
                     do
                     {
                         ch = chars[i];
-                        // 0x30 is the character '0'; once any other character is seen, later zeros
-                        // are kept.
-                        if (ch != 0x30 || digitSeen)
+                        // Once a character other than '0' is seen, later zeros are kept.
+                        if (ch != '0' || digitSeen)
                         {
-                            builder.Append(Convert.ToChar(ch));
+                            builder.Append(ch);
                             digitSeen = true;
                         }
                         i = i + 1;
                     }
-                    while (i < (int)chars.Length);
+                    while (i < chars.Length);
                 }
                 id = builder.ToString();
             }
@@ -115,10 +114,9 @@ namespace DalnoVan.RdrAccess
         /// </summary>
         public unsafe void Dispose()
         {
-            byte* buffer = this.pBCD;
-            if (buffer != null)
+            if (this.pBCD != null)
             {
-                Module1.delete(buffer);
+                NativeBuffer.Free(this.pBCD);
             }
             GC.SuppressFinalize(this);
         }
@@ -138,10 +136,9 @@ namespace DalnoVan.RdrAccess
 
         public unsafe void Dispose()
         {
-            byte* buffer = this.pBCD;
-            if (buffer != null)
+            if (this.pBCD != null)
             {
-                Module1.delete(buffer);
+                NativeBuffer.Free(this.pBCD);
             }
             GC.SuppressFinalize(this);
         }
@@ -174,7 +171,7 @@ namespace DalnoVan.RdrAccess
 
         public unsafe ELDENIA_TEMPLATE()
         {
-            this.str = (byte*)Module1.@new(ELDENIA_LEN_TEMPLATE);
+            this.str = (byte*)NativeBuffer.Allocate(ELDENIA_LEN_TEMPLATE);
         }
 
         /// <summary>
@@ -278,10 +275,9 @@ namespace DalnoVan.RdrAccess
 
         public unsafe void Dispose()
         {
-            byte* buffer = this.str;
-            if (buffer != null)
+            if (this.str != null)
             {
-                Module1.delete(buffer);
+                NativeBuffer.Free(this.str);
             }
             // Drops the managed array only when a capacity is set; the templates held in it are
             // not disposed here.
@@ -305,7 +301,7 @@ namespace DalnoVan.RdrAccess
 
         public unsafe ELDENIA_MESSAGE_TEXT()
         {
-            this.str = (byte*)Module1.@new(ELDENIA_LEN_MESSAGE);
+            this.str = (byte*)NativeBuffer.Allocate(ELDENIA_LEN_MESSAGE);
         }
 
         /// <summary>
@@ -322,10 +318,9 @@ namespace DalnoVan.RdrAccess
 
         public unsafe void Dispose()
         {
-            byte* buffer = this.str;
-            if (buffer != null)
+            if (this.str != null)
             {
-                Module1.delete(buffer);
+                NativeBuffer.Free(this.str);
             }
             GC.SuppressFinalize(this);
         }
@@ -349,10 +344,9 @@ namespace DalnoVan.RdrAccess
 
         public unsafe void Dispose()
         {
-            byte* buffer = this.pwd;
-            if (buffer != null)
+            if (this.pwd != null)
             {
-                Module1.delete(buffer);
+                NativeBuffer.Free(this.pwd);
             }
             GC.SuppressFinalize(this);
         }
@@ -370,10 +364,9 @@ namespace DalnoVan.RdrAccess
 
         public unsafe void Dispose()
         {
-            byte* buffer = this.pwd;
-            if (buffer != null)
+            if (this.pwd != null)
             {
-                Module1.delete(buffer);
+                NativeBuffer.Free(this.pwd);
             }
             GC.SuppressFinalize(this);
         }
@@ -396,10 +389,9 @@ namespace DalnoVan.RdrAccess
 
         public unsafe void Dispose()
         {
-            byte* buffer = this.str;
-            if (buffer != null)
+            if (this.str != null)
             {
-                Module1.delete(buffer);
+                NativeBuffer.Free(this.str);
             }
             GC.SuppressFinalize(this);
         }
@@ -417,10 +409,9 @@ namespace DalnoVan.RdrAccess
 
         public unsafe void Dispose()
         {
-            byte* buffer = this.str;
-            if (buffer != null)
+            if (this.str != null)
             {
-                Module1.delete(buffer);
+                NativeBuffer.Free(this.str);
             }
             GC.SuppressFinalize(this);
         }
@@ -438,10 +429,9 @@ namespace DalnoVan.RdrAccess
 
         public unsafe void Dispose()
         {
-            byte* buffer = this.str;
-            if (buffer != null)
+            if (this.str != null)
             {
-                Module1.delete(buffer);
+                NativeBuffer.Free(this.str);
             }
             GC.SuppressFinalize(this);
         }
@@ -462,15 +452,14 @@ namespace DalnoVan.RdrAccess
         /// </summary>
         public unsafe ELDENIA_RI_RESERVED()
         {
-            this.str = (byte*)((void*)Module1.@new(50));
+            this.str = (byte*)NativeBuffer.Allocate(ELDENIA_LEN_RI_RESERVED);
         }
 
         public unsafe void Dispose()
         {
-            byte* buffer = this.str;
-            if (buffer != null)
+            if (this.str != null)
             {
-                Module1.delete(buffer);
+                NativeBuffer.Free(this.str);
             }
             GC.SuppressFinalize(this);
         }
@@ -491,15 +480,14 @@ namespace DalnoVan.RdrAccess
         /// </summary>
         public unsafe ELDENIA_DATA_BANK()
         {
-            this.str = (byte*)((void*)Module1.@new(4096));
+            this.str = (byte*)NativeBuffer.Allocate(ELDENIA_LEN_DATA_BANK);
         }
 
         public unsafe void Dispose()
         {
-            byte* buffer = this.str;
-            if (buffer != null)
+            if (this.str != null)
             {
-                Module1.delete(buffer);
+                NativeBuffer.Free(this.str);
             }
             GC.SuppressFinalize(this);
         }
@@ -517,15 +505,14 @@ namespace DalnoVan.RdrAccess
 
         public unsafe ELDENIA_FKEY_DATA()
         {
-            this.str = (byte*)((void*)Module1.@new(4096));
+            this.str = (byte*)NativeBuffer.Allocate(ELDENIA_LEN_FKEY_DATA);
         }
 
         public unsafe void Dispose()
         {
-            byte* buffer = this.str;
-            if (buffer != null)
+            if (this.str != null)
             {
-                Module1.delete(buffer);
+                NativeBuffer.Free(this.str);
             }
             GC.SuppressFinalize(this);
         }
@@ -543,15 +530,14 @@ namespace DalnoVan.RdrAccess
 
         public unsafe ELDENIA_PROM_DATE()
         {
-            this.str = (byte*)((void*)Module1.@new(20));
+            this.str = (byte*)NativeBuffer.Allocate(ELDENIA_LEN_PROM_DATE);
         }
 
         public unsafe void Dispose()
         {
-            byte* buffer = this.str;
-            if (buffer != null)
+            if (this.str != null)
             {
-                Module1.delete(buffer);
+                NativeBuffer.Free(this.str);
             }
             GC.SuppressFinalize(this);
         }
@@ -569,15 +555,14 @@ namespace DalnoVan.RdrAccess
 
         public unsafe ELDENIA_PROM_NAME()
         {
-            this.str = (byte*)((void*)Module1.@new(17));
+            this.str = (byte*)NativeBuffer.Allocate(ELDENIA_LEN_PROM_NAME);
         }
 
         public unsafe void Dispose()
         {
-            byte* buffer = this.str;
-            if (buffer != null)
+            if (this.str != null)
             {
-                Module1.delete(buffer);
+                NativeBuffer.Free(this.str);
             }
             GC.SuppressFinalize(this);
         }
@@ -595,15 +580,14 @@ namespace DalnoVan.RdrAccess
 
         public unsafe ELDENIA_CONFIG_TEXT()
         {
-            this.str = (byte*)((void*)Module1.@new(14));
+            this.str = (byte*)NativeBuffer.Allocate(ELDENIA_LEN_CONFIG_TEXT);
         }
 
         public unsafe void Dispose()
         {
-            byte* buffer = this.str;
-            if (buffer != null)
+            if (this.str != null)
             {
-                Module1.delete(buffer);
+                NativeBuffer.Free(this.str);
             }
             GC.SuppressFinalize(this);
         }
@@ -646,10 +630,9 @@ namespace DalnoVan.RdrAccess
 
         public unsafe void Dispose()
         {
-            byte* buffer = this.pData;
-            if (buffer != null)
+            if (this.pData != null)
             {
-                Module1.delete(buffer);
+                NativeBuffer.Free(this.pData);
             }
             GC.SuppressFinalize(this);
         }
@@ -678,14 +661,14 @@ namespace DalnoVan.RdrAccess
 
         public ELDENIA_EXT_USER_DATA()
         {
-            this.pTI = new ELDENIA_EXT_TIME_INTERVAL[3];
+            this.pTI = new ELDENIA_EXT_TIME_INTERVAL[ELDENIA_LEN_NUM_XTI];
             int i = 0;
             do
             {
                 this.pTI[i] = new ELDENIA_EXT_TIME_INTERVAL();
                 i = i + 1;
             }
-            while (i < 3);
+            while (i < ELDENIA_LEN_NUM_XTI);
             this.pName = new ELDENIA_NAME();
             this.pUDF = new ELDENIA_UDF();
         }
@@ -768,22 +751,22 @@ namespace DalnoVan.RdrAccess
         [return: MarshalAs(UnmanagedType.U1)]
         public bool IsEquivalentTo(ELDENIA_TIME_DATE pTD)
         {
-            bool b = ((this.second == pTD.second) ? 1 : 0) != 0;
+            bool b = this.second == pTD.second;
             if (b)
             {
-                b = ((this.minute == pTD.minute) ? 1 : 0) != 0;
+                b = this.minute == pTD.minute;
                 if (b)
                 {
-                    b = ((this.hour == pTD.hour) ? 1 : 0) != 0;
+                    b = this.hour == pTD.hour;
                     if (b)
                     {
-                        b = ((this.day == pTD.day) ? 1 : 0) != 0;
+                        b = this.day == pTD.day;
                         if (b)
                         {
-                            b = ((this.month == pTD.month) ? 1 : 0) != 0;
+                            b = this.month == pTD.month;
                             if (b)
                             {
-                                b = ((this.year == pTD.year) ? 1 : 0) != 0;
+                                b = this.year == pTD.year;
                             }
                         }
 
@@ -872,7 +855,7 @@ namespace DalnoVan.RdrAccess
 
         public ELDENIA_HOLIDAY_ELEMENT()
         {
-            this.day = new int[31];
+            this.day = new int[ELDENIA_NUM_DAYS];
         }
 
         /// <summary>
@@ -890,7 +873,7 @@ namespace DalnoVan.RdrAccess
                 days[i] = this.day[i];
                 i = i + 1;
             }
-            while (i < 31);
+            while (i < ELDENIA_NUM_DAYS);
             return copy;
         }
     }
@@ -914,14 +897,14 @@ namespace DalnoVan.RdrAccess
 
         public ELDENIA_TIME_ZONE_ELEMENT()
         {
-            this.ptzInterval = new ELDENIA_TIME_ZONE_INTERVAL[4];
+            this.ptzInterval = new ELDENIA_TIME_ZONE_INTERVAL[ELDENIA_NUM_TIME_ZONE_INTERVALS];
             int i = 0;
             do
             {
                 this.ptzInterval[i] = new ELDENIA_TIME_ZONE_INTERVAL();
                 i = i + 1;
             }
-            while (i < 4);
+            while (i < ELDENIA_NUM_TIME_ZONE_INTERVALS);
         }
 
         /// <summary>
@@ -931,7 +914,7 @@ namespace DalnoVan.RdrAccess
         /// </summary>
         public void SetInterval(int sInterval, byte sStart, byte sStop, byte sDOWMask)
         {
-            if (unchecked((uint)(sInterval - 1)) <= unchecked((uint)3))
+            if ((uint)(sInterval - 1) <= 3u)
             {
                 int num = sInterval - 1;
                 this.ptzInterval[num].start = sStart;
@@ -945,12 +928,10 @@ namespace DalnoVan.RdrAccess
         /// </summary>
         public ELDENIA_TIME_ZONE_INTERVAL GetInterval(int sInterval)
         {
-            ELDENIA_TIME_ZONE_INTERVAL[] intervals;
             ELDENIA_TIME_ZONE_INTERVAL interval = null;
-            intervals = this.ptzInterval;
-            if (intervals != null && unchecked((uint)(sInterval - 1)) <= unchecked((uint)3))
+            if (this.ptzInterval != null && (uint)(sInterval - 1) <= 3u)
             {
-                interval = intervals[sInterval - 1];
+                interval = this.ptzInterval[sInterval - 1];
             }
             return interval;
         }
@@ -976,7 +957,7 @@ namespace DalnoVan.RdrAccess
                 intervals[i] = interval;
                 i = i + 1;
             }
-            while (i < 4);
+            while (i < ELDENIA_NUM_TIME_ZONE_INTERVALS);
             return copy;
         }
     }
@@ -998,7 +979,7 @@ namespace DalnoVan.RdrAccess
         /// </summary>
         public void SetHoliday(int sMonth, int sDay)
         {
-            if (unchecked((uint)(sMonth - 1)) <= unchecked((uint)11) && unchecked((uint)(sDay - 1)) <= unchecked((uint)30))
+            if ((uint)(sMonth - 1) <= 11u && (uint)(sDay - 1) <= 30u)
             {
                 this.holiday[sMonth - 1].day[sDay - 1] = 1;
             }
@@ -1006,7 +987,7 @@ namespace DalnoVan.RdrAccess
 
         public void ClearHoliday(int sMonth, int sDay)
         {
-            if (unchecked((uint)(sMonth - 1)) <= unchecked((uint)11) && unchecked((uint)(sDay - 1)) <= unchecked((uint)30))
+            if ((uint)(sMonth - 1) <= 11u && (uint)(sDay - 1) <= 30u)
             {
                 this.holiday[sMonth - 1].day[sDay - 1] = 0;
             }
@@ -1017,12 +998,10 @@ namespace DalnoVan.RdrAccess
         /// </summary>
         public ELDENIA_TIME_ZONE_ELEMENT GetTimezoneElement(int sElement)
         {
-            ELDENIA_TIME_ZONE_ELEMENT[] elements;
             ELDENIA_TIME_ZONE_ELEMENT element = null;
-            elements = this.timeZone;
-            if (elements != null && unchecked((uint)(sElement - 1)) <= unchecked((uint)59))
+            if (this.timeZone != null && (uint)(sElement - 1) <= 59u)
             {
-                element = elements[sElement - 1];
+                element = this.timeZone[sElement - 1];
             }
             return element;
         }
@@ -1033,7 +1012,7 @@ namespace DalnoVan.RdrAccess
         /// </summary>
         public void SetTimeZoneInterval(int sTimeZone, int sInterval, byte sStart, byte sStop, byte sDOWMask)
         {
-            if (unchecked((uint)(sTimeZone - 1)) <= unchecked((uint)59))
+            if ((uint)(sTimeZone - 1) <= 59u)
             {
                 this.timeZone[sTimeZone - 1].SetInterval(sInterval, sStart, sStop, sDOWMask);
             }
@@ -1041,7 +1020,7 @@ namespace DalnoVan.RdrAccess
 
         public ELDENIA_TIME_ZONE_TABLE()
         {
-            this.holiday = new ELDENIA_HOLIDAY_ELEMENT[12];
+            this.holiday = new ELDENIA_HOLIDAY_ELEMENT[ELDENIA_NUM_MONTHS];
             int i;
             int j = 0;
             do
@@ -1049,15 +1028,15 @@ namespace DalnoVan.RdrAccess
                 this.holiday[j] = new ELDENIA_HOLIDAY_ELEMENT();
                 j = j + 1;
             }
-            while (j < 12);
-            this.timeZone = new ELDENIA_TIME_ZONE_ELEMENT[60];
+            while (j < ELDENIA_NUM_MONTHS);
+            this.timeZone = new ELDENIA_TIME_ZONE_ELEMENT[ELDENIA_NUM_TIME_ZONE_TABLE_ITEMS];
             i = 0;
             do
             {
                 this.timeZone[i] = new ELDENIA_TIME_ZONE_ELEMENT();
                 i = i + 1;
             }
-            while (i < 60);
+            while (i < ELDENIA_NUM_TIME_ZONE_TABLE_ITEMS);
         }
 
         /// <summary>
@@ -1076,7 +1055,7 @@ namespace DalnoVan.RdrAccess
                 holidays[j] = this.holiday[j].Clone();
                 j = j + 1;
             }
-            while (j < 12);
+            while (j < ELDENIA_NUM_MONTHS);
             i = 0;
             elements = copy.timeZone;
             do
@@ -1084,7 +1063,7 @@ namespace DalnoVan.RdrAccess
                 elements[i] = this.timeZone[i].Clone();
                 i = i + 1;
             }
-            while (i < 60);
+            while (i < ELDENIA_NUM_TIME_ZONE_TABLE_ITEMS);
             return copy;
         }
     }
@@ -1096,14 +1075,14 @@ namespace DalnoVan.RdrAccess
 
         public ELDENIA_BELL_SCHEDULE_TABLE()
         {
-            this.bell = new ELDENIA_BELL_SCHEDULE_ELEMENT[100];
+            this.bell = new ELDENIA_BELL_SCHEDULE_ELEMENT[ELDENIA_NUM_BELL_SCHEDULE_ITEMS];
             int i = 0;
             do
             {
                 this.bell[i] = new ELDENIA_BELL_SCHEDULE_ELEMENT();
                 i = i + 1;
             }
-            while (i < 100);
+            while (i < ELDENIA_NUM_BELL_SCHEDULE_ITEMS);
         }
     }
 
@@ -1163,7 +1142,7 @@ namespace DalnoVan.RdrAccess
         /// </summary>
         public unsafe ELDENIA_READER_INFO()
         {
-            this.raw = (byte*)((void*)Module1.@new(102));
+            this.raw = (byte*)NativeBuffer.Allocate(102);
             this.pPromDate = new ELDENIA_PROM_DATE();
             this.pPromName = new ELDENIA_PROM_NAME();
             this.pConfig = new ELDENIA_CONFIG_TEXT();
@@ -1171,10 +1150,9 @@ namespace DalnoVan.RdrAccess
 
         public unsafe void Dispose()
         {
-            byte* buffer = this.raw;
-            if (buffer != null)
+            if (this.raw != null)
             {
-                Module1.delete(buffer);
+                NativeBuffer.Free(this.raw);
             }
             GC.SuppressFinalize(this);
         }

@@ -3,12 +3,12 @@ using System.Runtime.InteropServices;
 namespace DalnoVan.RdrAccess
 {
     /// <summary>
-    /// The native buffers of the data classes: @new hands out n bytes set to zero, delete frees
+    /// The native buffers of the data classes: Allocate hands out n bytes set to zero, Free frees
     /// them.
     /// </summary>
-    internal static unsafe class Module1
+    internal static unsafe class NativeBuffer
     {
-        public static void* @new(int n)
+        public static void* Allocate(int n)
         {
             byte* buffer = (byte*)Marshal.AllocHGlobal(n);
             for (int i = 0; i < n; i++)
@@ -18,7 +18,7 @@ namespace DalnoVan.RdrAccess
             return buffer;
         }
 
-        public static void delete(void* buffer)
+        public static void Free(void* buffer)
         {
             Marshal.FreeHGlobal((System.IntPtr)buffer);
         }
