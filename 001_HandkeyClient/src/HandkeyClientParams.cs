@@ -59,8 +59,7 @@ namespace HandkeyClient
             hostPort = 3001;
             faPort = 3002;
             readerAddress = 0;
-            pushMode = false;
-            runMode = "test"; // test, exec
+            runMode = sKeyRunModeTest; // test, exec
             mainLoopTemp = 500;
         }
 
