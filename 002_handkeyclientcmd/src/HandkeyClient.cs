@@ -41,7 +41,7 @@ namespace handkeyclientcmd
 
             IPAddress vIp = null;
             IPAddress.TryParse(pParams.faIp, out vIp);
-            mTcpServeur = new TcpListener(vIp, (int)(pParams.faPort));
+            mTcpServeur = new TcpListener(vIp, pParams.faPort);
             mTcpServeur.Start();
             mStimToggle = true;
 
@@ -157,7 +157,7 @@ namespace handkeyclientcmd
                     }
 
                     // temp de la boucle principale en millisecondes
-                    System.Threading.Thread.Sleep((int)mParams.mainLoopTemp);
+                    Thread.Sleep(mParams.mainLoopTemp);
                     GC.Collect();
                 }
                 catch (Exception ex)
@@ -206,7 +206,7 @@ namespace handkeyclientcmd
                     vUserRecord.rejectThreshold = 1;
 
                     // timezone
-                    vUserRecord.timeZone = 61;
+                    vUserRecord.timeZone = sTimeZoneNever;
 
                     vUserRecord.authorityLevel = ELDENIA_AUTHORITY_LEVEL.ELDENIA_AUTHORITY_ADMIN;
 
@@ -226,7 +226,7 @@ namespace handkeyclientcmd
                     vEldeniaDateTime.minute = 32;
                     vEldeniaDateTime.second = 12;
 
-                    transmisAccessDenied("1000", vEldeniaDateTime);                    
+                    transmitAccessDenied("1000", vEldeniaDateTime);                    
                 }
 
                 mStimWatch.Stop();
@@ -526,24 +526,20 @@ namespace handkeyclientcmd
                     // UIV300 = 53
                     if (ELDENIA_MODEL.ELDENIA_MODEL_VFINGER == vInfo.model)
                     {
-                        vNbBanks = (int)Math.Ceiling((double)vInfo.usersEnrolled / (double)(53));
+                        vNbBanks = (int)Math.Ceiling((double)vInfo.usersEnrolled / 53);
                     }
                     else
                     {
-                        vNbBanks = (int)Math.Ceiling((double)vInfo.usersEnrolled / (double)(256));
+                        vNbBanks = (int)Math.Ceiling((double)vInfo.usersEnrolled / 256);
                     }
 
                     mLogger.log(string.Format("Nombre de bank: {0}", vNbBanks), true);
-
-                    CEldeniaDataBank vDataBank = new CEldeniaDataBank();
 
                     for (int vUserId = 1000; vUserId < 1150; vUserId++)
                     {
                         ELDENIA_USER_RECORD vUserRecord = new ELDENIA_USER_RECORD();
                         if (mHandKey.getUserRecord(vUserId.ToString(), ref vUserRecord))
                         {
-                            string vStringUservalue = vUserRecord.pID.GetID();
-                            
                             mLogger.log(string.Format("{0}:Valide{1},", vUserId, vUserRecord.timeZone), false);
                         }
                         else
@@ -599,11 +595,11 @@ namespace handkeyclientcmd
                         // UIV300 = 53
                         if (ELDENIA_MODEL.ELDENIA_MODEL_VFINGER == vInfo.model)
                         {
-                            vNbBanks = (int)Math.Ceiling((double)vInfo.usersEnrolled / (double)(53));
+                            vNbBanks = (int)Math.Ceiling((double)vInfo.usersEnrolled / 53);
                         }
                         else
                         {
-                            vNbBanks = (int)Math.Ceiling((double)vInfo.usersEnrolled / (double)(256));
+                            vNbBanks = (int)Math.Ceiling((double)vInfo.usersEnrolled / 256);
                         }
 
                         mLogger.log(string.Format("Nombre de bank: {0}", vNbBanks), true);
@@ -695,7 +691,7 @@ namespace handkeyclientcmd
             while (mHandKey.getReaderStatus(ref vStatus) && vIdxMaxStatusPolling < vMaxStatusPolling)
             {
                 vOk = 1;
-                vHasDatalog = 0 < (int)vStatus.dlog_rdy; // UIV 300
+                vHasDatalog = 0 < vStatus.dlog_rdy; // UIV 300
                 mLogger.log(string.Format("Disponibilité des logs: {0}", vHasDatalog), true);
 
                 while (vHasDatalog && vOk == 1)
@@ -774,7 +770,7 @@ namespace handkeyclientcmd
                 if (mHandKey.getReaderStatus(ref vStatus))
                 {
                     mLogger.log(string.Format("Has Logs {0}", vStatus.dlog_rdy), true);
-                    bool vHasDatalog = 0 < (int)vStatus.dlog_rdy;
+                    bool vHasDatalog = 0 < vStatus.dlog_rdy;
 
                     if (vHasDatalog)
                     {
@@ -789,7 +785,7 @@ namespace handkeyclientcmd
                                 // The get datalog command changes the value of dataetc.
                                 if(mHandKey.getReaderStatus(ref vStatus))
                                 {
-                                    vHasDatalog = 0 < (int)vStatus.dlog_rdy; // UIV 300
+                                    vHasDatalog = 0 < vStatus.dlog_rdy; // UIV 300
                                 }
                                 else
                                 {
@@ -842,7 +838,6 @@ namespace handkeyclientcmd
             try
             {
                 bool vPassageViaApp = pAutorisations.Count == 1;
-                ELDENIA_DISPLAY_MESSAGE? vInitialDisplayMessage = new ELDENIA_DISPLAY_MESSAGE();
                 mLogger.log(string.Format("Début de la mise à jour de la bdd utilisateur"), true);
                 mLogger.log(string.Format("Entrée en mode idle"), true);
 
@@ -917,7 +912,7 @@ namespace handkeyclientcmd
                 case ELDENIA_DATALOG_FORMAT.ELDENIA_DLF_ACCESS_DENIED:
                     {
                         // Identité valide, accès refusé
-                        transmisAccessInvalid(pDataLog.pOperand.GetID(), pDataLog.pTimestamp);
+                        transmitAccessInvalid(pDataLog.pOperand.GetID(), pDataLog.pTimestamp);
                         break;
                     }
                 case ELDENIA_DATALOG_FORMAT.ELDENIA_DLF_VERIFIED:
@@ -1086,7 +1081,7 @@ namespace handkeyclientcmd
             return vContinue;
         }
 
-        private bool transmisAccessDenied(string pId, ELDENIA_TIME_DATE pDateTime)
+        private bool transmitAccessDenied(string pId, ELDENIA_TIME_DATE pDateTime)
         {
             bool vOk = false;
             mLogger.log(string.Format("Transmit access denied #d{0}:{1}#", Int64.Parse(pId), timestampToString(pDateTime)), true);
@@ -1106,7 +1101,7 @@ namespace handkeyclientcmd
             return vOk;
         }
 
-        private bool transmisAccessInvalid(string pId, ELDENIA_TIME_DATE pDateTime)
+        private bool transmitAccessInvalid(string pId, ELDENIA_TIME_DATE pDateTime)
         {
             bool vOk = false;
             mLogger.log(string.Format("Transmit access denied #i{0}:{1}#", Int64.Parse(pId), timestampToString(pDateTime)), true);
@@ -1172,7 +1167,7 @@ namespace handkeyclientcmd
                 {
                     bool vOk = mHandKey.getUserRecord(vUserId, ref vUserRecord);
 
-                    if (vOk && (object)vUserRecord != null)
+                    if (vOk && vUserRecord != null)
                     {
                         vDbBackUpString += string.Format("{0}", backupUserDataString(vUserRecord));
                     }
@@ -1196,17 +1191,17 @@ namespace handkeyclientcmd
         private unsafe void stimUserRecord(string pUserId, ref ELDENIA_USER_RECORD pUserRecord)
         {
             pUserRecord.pID.SetID(pUserId);
-            pUserRecord.rejectThreshold = (ushort)1;
-            pUserRecord.timeZone = 61;
-            *pUserRecord.pTemplateVector.str = (byte)1;
-            *(pUserRecord.pTemplateVector.str + 1) = (byte)10;
-            *(pUserRecord.pTemplateVector.str + 2) = (byte)100;
-            *(pUserRecord.pTemplateVector.str + 3) = (byte)2;
-            *(pUserRecord.pTemplateVector.str + 4) = (byte)20;
-            *(pUserRecord.pTemplateVector.str + 5) = (byte)3;
-            *(pUserRecord.pTemplateVector.str + 6) = (byte)30;
-            *(pUserRecord.pTemplateVector.str + 7) = (byte)4;
-            *(pUserRecord.pTemplateVector.str + 8) = (byte)40;
+            pUserRecord.rejectThreshold = 1;
+            pUserRecord.timeZone = sTimeZoneNever;
+            *pUserRecord.pTemplateVector.str = 1;
+            *(pUserRecord.pTemplateVector.str + 1) = 10;
+            *(pUserRecord.pTemplateVector.str + 2) = 100;
+            *(pUserRecord.pTemplateVector.str + 3) = 2;
+            *(pUserRecord.pTemplateVector.str + 4) = 20;
+            *(pUserRecord.pTemplateVector.str + 5) = 3;
+            *(pUserRecord.pTemplateVector.str + 6) = 30;
+            *(pUserRecord.pTemplateVector.str + 7) = 4;
+            *(pUserRecord.pTemplateVector.str + 8) = 40;
         }
 
         private unsafe string backupUserDataString(ELDENIA_USER_RECORD pUserRecord)
@@ -1261,7 +1256,6 @@ namespace handkeyclientcmd
                     Thread.Sleep(1000 * 20);
                     mLogger.log("Base nettoyée avec succés.", true);
                     int vCountUserRecord = 0;
-                    ELDENIA_ID? vUserId = new ELDENIA_ID();
 
                     foreach (string vFootPrintData in pFootPrintsDataList)
                     {
