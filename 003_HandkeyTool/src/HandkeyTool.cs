@@ -22,7 +22,7 @@ namespace HandkeyTool
                 switch(arg)
                 {
                     case "-hostIp":
-                        pParams.hostIp = args[vI + 1];
+                        pParams.hostIp = val;
                         mLogger.log(string.Format("{0}/{1}\n",arg,val),true);
                         
                         break;
@@ -30,12 +30,12 @@ namespace HandkeyTool
                         // Text that is not a port from 1 to 65535 leaves 0, which isValid rejects.
                         // byte.Parse below throws on a reader address above 255.
                         UInt16 vPort;
-                        pParams.hostPort = UInt16.TryParse(args[vI + 1], out vPort) ? vPort : (UInt16)0;
+                        pParams.hostPort = UInt16.TryParse(val, out vPort) ? vPort : (UInt16)0;
                         mLogger.log(string.Format("{0}/{1}\n", arg, val), true);
                         
                         break;
                     case "-readerAddr":
-                        pParams.readerAddress = byte.Parse(args[vI + 1]);
+                        pParams.readerAddress = byte.Parse(val);
                         mLogger.log(string.Format("{0}/{1}\n", arg, val), true);
                         
                         break;
@@ -147,7 +147,7 @@ namespace HandkeyTool
                         case "-updateDateTime":
                              mLogger.log("updateDateTime", true);
 
-                             upateDateTime(vParams);
+                             updateDateTime(vParams);
 
                             break;
 
@@ -273,7 +273,7 @@ namespace HandkeyTool
             return vRet;
         }
 
-        static bool upateDateTime(HandkeyToolsParams pParams)
+        static bool updateDateTime(HandkeyToolsParams pParams)
         {
             bool vRet = false;
 
@@ -357,8 +357,8 @@ namespace HandkeyTool
                         // fetch overwrites vUserRecord with what the reader holds.
                         if (vInterfaceHandKey.getUserRecord(vUserRecord.pID.GetID(), ref vUserRecord))
                         {
-                            string vUserInitiaData = userDataToString(vUserRecord);
-                            mLogger.log(string.Format("Données initiales (id:template:authprity:threshold:tz) : {0}", vUserInitiaData), true);
+                            string vUserInitialData = userDataToString(vUserRecord);
+                            mLogger.log(string.Format("Données initiales (id:template:authprity:threshold:tz) : {0}", vUserInitialData), true);
 
                             // The second parse lays the fields given on the command line over the
                             // fetched record. Fields given as "-" therefore keep the reader's
@@ -460,8 +460,8 @@ namespace HandkeyTool
             string userRecord = string.Format("#{0}:{1}:{2}:{3}:{4}#",long.Parse(pUserRecord.pID.GetID()),
                                                                  templateStr,
                                                                  vAuthorityIndex,
-                                                                 (pUserRecord.rejectThreshold).ToString(),
-                                                                 (pUserRecord.timeZone).ToString());
+                                                                 pUserRecord.rejectThreshold.ToString(),
+                                                                 pUserRecord.timeZone.ToString());
                
             return userRecord;
         }
