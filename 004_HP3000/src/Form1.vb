@@ -12,7 +12,7 @@ Partial Public Class Form1
     Dim oldAddr As Byte
     Dim rtn As Boolean = True
     Dim StatusOfRead As Boolean = False
-    Dim done As Object = False
+    Dim done As Boolean = False
 
     Dim args() As String = {"0"}
     Dim nulldata As String
@@ -42,12 +42,12 @@ Partial Public Class Form1
         If (day < 10) Then
             ct += "0"
         End If
-        ct += Datalog.pTimestamp.day & " "
+        ct += day & " "
         If (month < 10) Then
             ct += "0"
         End If
 
-        ct += Datalog.pTimestamp.month & " " & Datalog.pTimestamp.year
+        ct += month & " " & year
         ct += " " & Datalog.pOperator.GetID & " " & Datalog.pOperand.GetID & " "
         If Datalog.format = ELDENIA_DATALOG_FORMAT.ELDENIA_DATALOG_FORMAT_COM2 Then
             ct += Datalog.taCode.ToString
@@ -57,7 +57,7 @@ Partial Public Class Form1
         ' Reads the reader setup and, only when it was read and lacks the value 2 in
         ' accountingMode, sets that value and writes the setup back.
         Dim mySettings As New ELDENIA_SETUP_DATA
-        If MyRdr.CmdGetSetup(mySettings) = 1 AndAlso (mySettings.accountingMode And 2) = 0 Then
+        If MyRdr.CmdGetSetup(mySettings) = bTrue AndAlso (mySettings.accountingMode And 2) = 0 Then
             mySettings.accountingMode = mySettings.accountingMode Or 2
             MyRdr.CmdPutSetup(mySettings)
         End If
@@ -80,14 +80,14 @@ Partial Public Class Form1
 
             MyRdr.SetAddress(rdrid)
 
-            If (MyRdr.IsConnected() = 1) Then
-                If (MyRdr.CmdGetStatus(myRdrStatus) = 1) Then
+            If (MyRdr.IsConnected() = bTrue) Then
+                If (MyRdr.CmdGetStatus(myRdrStatus) = bTrue) Then
                     If (myRdrStatus.dlog_rdy > 0) Then
                         rtn = MyRdr.CmdGetDatalog(myDataLog)
 
                         ' When the first read fails, try the previous-record command up to three
                         ' times, stopping at the first success.
-                        If -(rtn = 0) Then
+                        If Not rtn Then
                             Dim index As Integer = 0
                             While index < 3 And Not rtn
 
@@ -119,7 +119,7 @@ Partial Public Class Form1
     Private Function ReadAll()
         ' Each read overwrites myDataLog before it is saved. Stops when a read fails or the format
         ' is unknown.
-        While MyRdr.CmdGetDatalog(myDataLog) = 1 And Not myDataLog.format = ELDENIA_DATALOG_FORMAT.ELDENIA_DATALOG_FORMAT_UNKNOWN
+        While MyRdr.CmdGetDatalog(myDataLog) = bTrue And Not myDataLog.format = ELDENIA_DATALOG_FORMAT.ELDENIA_DATALOG_FORMAT_UNKNOWN
             SaveLog()
             If myDataLog.format = ELDENIA_DATALOG_FORMAT.ELDENIA_DATALOG_FORMAT_UNKNOWN Then
                 Return Nothing
@@ -165,18 +165,17 @@ Partial Public Class Form1
     End Sub
 
     Private Function SaveLog()
-        Dim aliasText As String = GetString(myDataLog)
-        aliasText += vbCrLf
-        Dim MyByte As Byte() = System.Text.Encoding.ASCII.GetBytes(aliasText)
+        Dim logLine As String = GetString(myDataLog)
+        logLine += vbCrLf
 
 
         ' Records that format like the empty datalog captured at load are not written to the log.
-        If aliasText = nulldata & vbCrLf Then
+        If logLine = nulldata & vbCrLf Then
             Return Nothing
         End If
         lbl_Status.Text = "Saving to log..."
         ' Appends to log.txt in the working directory.
-        My.Computer.FileSystem.WriteAllText("log.txt", aliasText, True)
+        My.Computer.FileSystem.WriteAllText("log.txt", logLine, True)
         Return Nothing
     End Function
 
